@@ -282,7 +282,7 @@ Public Class BaseWindow
 
         If Not processed Then
             Select Case code
-                Case CommandCodes.Exit
+                Case CommandCodes.Quit
                     enabled = True
                     processed = True
             End Select
@@ -301,11 +301,11 @@ Public Class BaseWindow
         ' Refreshing after the commander lets enabled states reflect the command's effect. Exit is
         ' skipped because the window is closing, either through the commander or through the
         ' fallback below.
-        If code <> CommandCodes.Exit Then RefreshCommands()
+        If code <> CommandCodes.Quit Then RefreshCommands()
 
         If Not processed Then
             Select Case code
-                Case CommandCodes.Exit
+                Case CommandCodes.Quit
                     Me.Close()
                     processed = True
             End Select

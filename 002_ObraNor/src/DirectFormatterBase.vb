@@ -15,7 +15,7 @@ Public Class DirectFormatterBase
         If (Not formatter.NeedsTruncation AndAlso Not node.CellStyle Is Nothing AndAlso node.CellStyle.FontSize > 0) Then
             ' 72/25.4 turns millimetres into points. With 50 mm and a 10 pt font: 50*72/25.4 =
             ' 141.7 pt, divided by 7.5 and floored, gives 18 characters.
-            column1CharsWide = Math.Floor(node.AssignedWidth / formatter.ConvertLength(1) * 72.0 / 25.4 / (percentFill * node.CellStyle.FontSize))
+            column1CharsWide = System.Math.Floor(node.AssignedWidth / formatter.ConvertLength(1) * 72.0 / 25.4 / (percentFill * node.CellStyle.FontSize))
         Else
             ' When truncating, AssignedWidth is used directly as the character count, with no
             ' font scaling.

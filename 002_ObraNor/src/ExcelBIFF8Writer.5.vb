@@ -850,10 +850,10 @@ Partial Public Class ExcelBIFF8Writer
                         ' OLE Automation date, counted in days, with the time as a fraction of a
                         ' day.
                         v = dt.ToOADate
-                        f = (v - Math.Floor(v))
+                        f = (v - System.Math.Floor(v))
                     ElseIf TypeOf m_value Is Double Then
                         v = DirectCast(m_value, Double)
-                        f = ((v - Math.Floor(v)))
+                        f = ((v - System.Math.Floor(v)))
                     End If
 
                     ' A nonzero fractional part means the value carries a time of day, so it is
@@ -1192,7 +1192,7 @@ Partial Public Class ExcelBIFF8Writer
                 ' Trims the array to exactly m_total entries before serializing. Zero merges give
                 ' an empty result, so no record is written.
                 ReDim Preserve m_arrMergedCells(m_total - 1)
-                m_merged.h = m_arrMergedCells
+                m_merged.MergedCells = m_arrMergedCells
                 b = m_merged.Serialize
             Else
                 b = New Byte() {}

@@ -81,9 +81,9 @@ Partial Public Class ExcelBIFF8Writer
     ''' sourceOffset 8 and length 5 copies 2 bytes.
     ''' </summary>
     Public Shared Sub CopyMemory(ByRef b As Byte(), ByRef targetOffset As Int32, ByRef src As Byte(), ByVal sourceOffset As Int32, ByVal length As Int32)
-        Dim l1 As Int32 = Math.Min(src.Length - sourceOffset, length)
-        Dim l2 As Int32 = Math.Min(b.Length - targetOffset, length)
-        Dim tot As Int32 = Math.Min(l1, l2)
+        Dim l1 As Int32 = System.Math.Min(src.Length - sourceOffset, length)
+        Dim l2 As Int32 = System.Math.Min(b.Length - targetOffset, length)
+        Dim tot As Int32 = System.Math.Min(l1, l2)
         For i As Int32 = 0 To tot - 1
             b(targetOffset + i) = src(sourceOffset + i)
         Next

@@ -244,7 +244,7 @@ Public Class Point2D
 
    Public ReadOnly Property Length() As Double
       Get
-         Return Math.Sqrt(_x * _x + _y * _y)
+         Return System.Math.Sqrt(_x * _x + _y * _y)
       End Get
    End Property
 
@@ -252,8 +252,8 @@ Public Class Point2D
       Get
          ' Atan2 gives (-π, π]; adding 2π maps it to [0, 2π), so (0,-1) gives 1.5π. The zero
          ' vector gives 0.
-         Dim phi As Double = Math.Atan2(_y, _x)
-         If phi < 0 Then phi += 2 * Math.PI
+         Dim phi As Double = System.Math.Atan2(_y, _x)
+         If phi < 0 Then phi += 2 * System.Math.PI
          Return phi
       End Get
    End Property
@@ -267,32 +267,32 @@ Public Class Point2D
          Dim phi As Double
 
          Dim dir As Point2D = Me.Direction
-         If Math.Abs(dir.X) < 0.000001 Then
-            If _y > 0 Then Return 0.5 * Math.PI
-            Return 1.5 * Math.PI
+         If System.Math.Abs(dir.X) < 0.000001 Then
+            If _y > 0 Then Return 0.5 * System.Math.PI
+            Return 1.5 * System.Math.PI
          End If
 
-         If Math.Abs(dir.Y) < 0.000001 Then
+         If System.Math.Abs(dir.Y) < 0.000001 Then
             If _x > 0 Then Return 0
-            Return Math.PI
+            Return System.Math.PI
          End If
 
          If (_x * _y > 0) Then
             If _y > 0 Then
-               phi = Math.Atan(_y / _x)
+               phi = System.Math.Atan(_y / _x)
                ' Keeps rounding from pushing the result out of [0, 2π), as does the check on 2π
                ' below.
                If phi <= 0 Then Return 0
                Return phi
             Else
-               Return (Math.PI + Math.Atan(_y / _x))
+               Return (System.Math.PI + System.Math.Atan(_y / _x))
             End If
          ElseIf (dir.Y > 0) Then
-            Return (0.5 * Math.PI + Math.Atan(-_x / _y))
+            Return (0.5 * System.Math.PI + System.Math.Atan(-_x / _y))
          End If
 
-         phi = 1.5 * Math.PI + Math.Atan(-_x / _y)
-         If phi >= 2 * Math.PI Then Return 0
+         phi = 1.5 * System.Math.PI + System.Math.Atan(-_x / _y)
+         If phi >= 2 * System.Math.PI Then Return 0
          Return phi
 
       End Get
@@ -343,7 +343,7 @@ Public Class Point2D
          ' Nothing gives False. A NaN coordinate never compares equal, because the tests are
          ' written as Not (... <= tolerance).
          With obj
-            If (Not (Math.Abs(_x - ._x) <= tolerance)) OrElse (Not (Math.Abs(_y - ._y) <= tolerance)) Then Return False
+            If (Not (System.Math.Abs(_x - ._x) <= tolerance)) OrElse (Not (System.Math.Abs(_y - ._y) <= tolerance)) Then Return False
          End With
          Return True
       End If

@@ -293,7 +293,7 @@ Public Class PrefsBase
         If xs IsNot Nothing Then
 
             ' size array to larger count
-            ReDim values(Max(xs.Length, Scount) - 1)
+            ReDim values(System.Math.Max(xs.Length, Scount) - 1)
 
             ' add elements
             Dim i As Integer
@@ -529,7 +529,7 @@ Public Class PrefsBase
         If xs IsNot Nothing Then
 
             ' size array to larger count
-            ReDim values(Max(xs.Length, Scount) - 1)
+            ReDim values(System.Math.Max(xs.Length, Scount) - 1)
 
             ' add elements
             Dim i As Integer

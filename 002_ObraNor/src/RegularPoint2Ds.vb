@@ -127,8 +127,8 @@ Public Class RegularPoint2Ds
                     csP = t.PointLocal(p)
                     ' If both ends of the new segment lie within 0.01 of the segment's line, the
                     ' two are collinear. Any overlap of their X ranges is then rejected.
-                    If Math.Abs(csPi.Y) < SAME_POINT_SQUARE_TOLL AndAlso _
-                       Math.Abs(csP.Y) < SAME_POINT_SQUARE_TOLL Then
+                    If System.Math.Abs(csPi.Y) < SAME_POINT_SQUARE_TOLL AndAlso _
+                       System.Math.Abs(csP.Y) < SAME_POINT_SQUARE_TOLL Then
                         'la polilinea è coincidente con la linea da aggiungere
                         If IntervalliSovrapposti(0, len, csPi.X, csP.X, SAME_POINT_SQUARE_TOLL) Then Return False
                     ElseIf i < Me.Count - 2 Then
@@ -178,8 +178,8 @@ Public Class RegularPoint2Ds
                     t = New Trans2D(Me(i), Me(i + 1))
                     csP = t.PointLocal(Me(Me.Count - 1))
                     csPi = t.PointLocal(Me(0))
-                    If Math.Abs(csP.Y) < SAME_POINT_SQUARE_TOLL AndAlso _
-                       Math.Abs(csPi.Y) < SAME_POINT_SQUARE_TOLL Then
+                    If System.Math.Abs(csP.Y) < SAME_POINT_SQUARE_TOLL AndAlso _
+                       System.Math.Abs(csPi.Y) < SAME_POINT_SQUARE_TOLL Then
                         'la polilinea è coincidente con la linea da aggiungere
                         If IntervalliSovrapposti(0, d, csP.X, csPi.X, SAME_POINT_SQUARE_TOLL) Then Return False
                     Else

@@ -11,4 +11,6 @@ Public Enum TextCoding
     ''' HTML specific text.
     ''' </summary>
     HTML
+
+    SimpleMath
 End Enum

@@ -67,6 +67,17 @@ Partial Public Class VirtualDrawer
 
     End Sub
 
+    ' Pone los valores iniciales: transformacion identidad, sin area de dibujo y sin desplazamiento.
+    Private Sub ResetVars()
+        _trans = New Trans3D()
+        _lastBox = New BoundingBox2D()
+        _ratioX = 1.0
+        _ratioY = 1.0
+        _boundingArea = Rectangle.Empty
+        _useBoundingArea = False
+        _preserveRatio = False
+    End Sub
+
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
         Terminate()
     End Sub
@@ -123,7 +134,7 @@ Partial Public Class VirtualDrawer
         ' El Y+ del monitor entra en la pantalla del monitor. El Y del monitor
         ' está invertido con respeto al Y del modelo
 
-        _trans = New Trans3D(New Point3D, New Point3D(-Math.Cos(b) * Math.Cos(a), -Math.Cos(b) * Math.Sin(a), -Math.Sin(b)))
+        _trans = New Trans3D(New Point3D, New Point3D(-System.Math.Cos(b) * System.Math.Cos(a), -System.Math.Cos(b) * System.Math.Sin(a), -System.Math.Sin(b)))
         ' This rebuilds the transform with its origin at zero while keeping the three axes just
         ' computed. With a = 0 and b = 0 the direction is (-1, 0, 0).
         _trans = New Trans3D(New Point3D(0, 0, 0), _trans.XDir, _trans.YDir, _trans.ZDir)
@@ -417,8 +428,8 @@ Partial Public Class VirtualDrawer
 
         Dim c As Point2D
         c = Geom.PointMiddle(p1, p2)
-        Dim dx As Double = Math.Abs(p1.X - c.X)
-        Dim dy As Double = Math.Abs(p1.Y - c.Y)
+        Dim dx As Double = System.Math.Abs(p1.X - c.X)
+        Dim dy As Double = System.Math.Abs(p1.Y - c.Y)
 
         Dim i As Integer
         Dim a As Double
@@ -427,8 +438,8 @@ Partial Public Class VirtualDrawer
         ' There are 101 samples because i = 0 and i = 100 give the same angle, which closes the
         ' curve. With p1 (0,0) and p2 (4,2): centre (2,1), dx 2, dy 1.
         For i = 0 To 100
-            a = 2.0 * Math.PI * i / 100.0
-            a2(i) = New Point2D(c.X + dx * Math.Cos(a), c.Y + dy * Math.Sin(a))
+            a = 2.0 * System.Math.PI * i / 100.0
+            a2(i) = New Point2D(c.X + dx * System.Math.Cos(a), c.Y + dy * System.Math.Sin(a))
         Next i
 
         DrawPolygon(a2, fill)

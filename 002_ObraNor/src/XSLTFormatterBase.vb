@@ -140,7 +140,7 @@ Public MustInherit Class XSLTFormatterBase
 				raw = ""
 		End Select
 		If Not formatter.NeedsTruncation AndAlso node.CellStyle IsNot Nothing AndAlso node.CellStyle.FontSize > 0 Then
-			charsWidth = Math.Floor(node.AssignedWidth / formatter.ConvertLength(1.0R) * 72 / 25.4 / (price_width * node.CellStyle.FontSize)) 'Valid for our purposes
+			charsWidth = System.Math.Floor(node.AssignedWidth / formatter.ConvertLength(1.0R) * 72 / 25.4 / (price_width * node.CellStyle.FontSize)) 'Valid for our purposes
 		Else
 			charsWidth = node.AssignedWidth
 		End If
