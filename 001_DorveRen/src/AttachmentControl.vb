@@ -129,6 +129,22 @@ Partial Public Class AttachmentControl
         End If
     End Sub
 
+    ''' <summary>
+    ''' Paints on bitmap the icon of a file type: a sheet with the extension written on it.
+    ''' </summary>
+    Private Function CreateIconFileBitmap(ByVal ext As String, ByVal bitmap As Bitmap) As Boolean
+        Dim sheet() As Point = {New Point(5, 1), New Point(21, 1), New Point(27, 7), New Point(27, 30), New Point(5, 30)}
+        Using g As Graphics = Graphics.FromImage(bitmap), font As New Font(FontFamily.GenericSansSerif, 7, FontStyle.Bold, GraphicsUnit.Pixel),
+              format As New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
+            g.Clear(Color.Transparent)
+            g.FillPolygon(Brushes.White, sheet)
+            g.DrawPolygon(Pens.Gray, sheet)
+            g.DrawLines(Pens.Gray, New Point() {New Point(21, 1), New Point(21, 7), New Point(27, 7)})
+            g.DrawString(ext, font, Brushes.DarkBlue, New RectangleF(1, 10, 30, 14), format)
+        End Using
+        Return True
+    End Function
+
     Private Sub btnAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAdd.Click
         Dim currentFile As String = ""
         Dim text As String = Nothing

@@ -53,7 +53,7 @@ Public Class ChooseInvoiceForm
         Public Sub New()
             _considerAll = True
             _codCli = Nothing
-            _name = ObraNor.TR.TR("Tutti")
+            _name = ObraNor.TR.f("Tutti")
         End Sub
 
         Public Sub New(cliCode As String, cliName As String)
@@ -351,7 +351,7 @@ Public Class ChooseInvoiceForm
         cmbYear.Sorted = True
 
         If (_manager.Years IsNot Nothing) AndAlso (_manager.Years.Count > 0) Then
-            For Each year In _manager.Years
+            For Each year As Integer In _manager.Years
                 cmbYear.Items.Add(year)
                 If year = Now.Date.Year Then
                     nowIndex = index

@@ -21,6 +21,20 @@ Public Class DatabaseManager
     End Enum
 
     ''' <summary>
+    ''' Ordinals of the RIGFAT fields printed in the preview, from CODART to SCONTO.
+    ''' </summary>
+    Private Enum DataColumnIndex
+        CODART = 3
+        DESC
+        QTA
+        PREZZO
+        IMPONIB
+        CODIVA
+        TOTALE
+        SCONTO
+    End Enum
+
+    ''' <summary>
     ''' RootFolder is a drive such as "C:", and Firm is a folder name under its SELVELIO folder.
     ''' Contains compares both fields by value.
     ''' </summary>
@@ -52,7 +66,7 @@ Public Class DatabaseManager
     ''' Used only to locate CONF_USR.DBF. Firm tables are found under each scanned drive's SELVELIO
     ''' folder.
     ''' </summary>
-    Private _selvelioPath As String = "C:\SELVELIO"
+    Private _selvelioPath As String = DriveRoot("C:") & "\SELVELIO"
     Private _firmYears() As Integer
     Private _firmCustomers() As String
     Private _firmCustomerNames() As String
@@ -109,6 +123,7 @@ Public Class DatabaseManager
                 If d.EndsWith(":") = False Then
                     d += ":"
                 End If
+                d = DriveRoot(d)
 
                 If AssertFolders(d, newFirms) Then
                     i = _firmPaths.Length
@@ -525,6 +540,15 @@ Public Class DatabaseManager
             CDouble = CDbl(value)
         End If
         Threading.Thread.CurrentThread.CurrentCulture = info
+    End Function
+
+    ''' <summary>
+    ''' The folder that stands for a drive such as "C:": the drive itself, or the subfolder named
+    ''' as its letter of the folder that the setting DrivesFolder names.
+    ''' </summary>
+    Private Shared Function DriveRoot(ByVal drive As String) As String
+        If String.IsNullOrEmpty(My.Settings.DrivesFolder) Then Return drive
+        Return IO.Path.Combine(IO.Path.GetFullPath(My.Settings.DrivesFolder), drive.TrimEnd(":"c))
     End Function
 
     Private Function IsValidFolder(ByVal folder As String) As Boolean

@@ -137,7 +137,7 @@ Public Class Prefs
     ''' Get returns Nothing for a Nothing or unknown key. Set ignores a Nothing key and
     ''' otherwise adds or replaces the entry.
     ''' </summary>
-    Default Public Property FirmPrefs(ByVal key As String) As FirmPrefs
+    Default Public Property Firm(ByVal key As String) As FirmPrefs
         Get
             If Not key Is Nothing AndAlso _firmPrefs.ContainsKey(key) Then
                 Return _firmPrefs(key)

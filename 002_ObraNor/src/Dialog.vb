@@ -11,6 +11,13 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 Public Class Dialog
 
+   ''' <summary>
+   ''' The answer of a dialog, with the value of the matching DialogResult.
+   ''' </summary>
+   Public Enum STATUS
+      OK = DialogResult.OK
+   End Enum
+
 #Region "Save/Open File"
 
    ''' <summary>

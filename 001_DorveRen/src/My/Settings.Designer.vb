@@ -33,6 +33,18 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        '''<summary>
+        '''  A folder of this machine that stands for the drives: drive C: is its subfolder C. Empty, the drives themselves.
+        '''</summary>
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public ReadOnly Property DrivesFolder() As String
+            Get
+                Return CType(Me("DrivesFolder"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
