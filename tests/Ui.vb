@@ -58,4 +58,16 @@ Public Module Ui
         Return form
     End Function
 
+    Public Function Items(ByVal combo As ComboBox) As String()
+        Return combo.Items.Cast(Of Object)().Select(Function(i) combo.GetItemText(i)).ToArray()
+    End Function
+
+    ''' <summary>Picks the item shown as text, as a user does.</summary>
+    Public Sub Pick(ByVal combo As ComboBox, ByVal text As String)
+        Dim index As Integer = Array.IndexOf(Items(combo), text)
+        Assert.True(index >= 0, text & " is not among " & String.Join(", ", Items(combo)))
+        combo.SelectedIndex = index
+        Application.DoEvents()
+    End Sub
+
 End Module

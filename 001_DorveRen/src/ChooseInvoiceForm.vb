@@ -339,12 +339,9 @@ Public Class ChooseInvoiceForm
     End Sub
 
     ''' <summary>
-    ''' If the current calendar year is not among the manager's years, nowIndex stays 0.
+    ''' Selects the year the manager uses; the combo is sorted, so it is looked up after filling.
     ''' </summary>
     Private Sub SetYears()
-        Dim nowIndex As Integer
-        Dim index As Integer
-
         cmbYear.SuspendLayout()
         cmbYear.Items.Clear()
 
@@ -353,13 +350,9 @@ Public Class ChooseInvoiceForm
         If (_manager.Years IsNot Nothing) AndAlso (_manager.Years.Count > 0) Then
             For Each year As Integer In _manager.Years
                 cmbYear.Items.Add(year)
-                If year = Now.Date.Year Then
-                    nowIndex = index
-                End If
-                index += 1
             Next
             If cmbYear.Items.Count > 0 Then
-                cmbYear.SelectedIndex = nowIndex
+                cmbYear.SelectedIndex = cmbYear.Items.IndexOf(_manager.CurrentYear)
             End If
         End If
         cmbYear.ResumeLayout(True)
@@ -376,7 +369,7 @@ Public Class ChooseInvoiceForm
                 cmbIndexes.Items.Add(index)
             Next
             If cmbIndexes.Items.Count > 0 Then
-                cmbIndexes.SelectedIndex = 0
+                cmbIndexes.SelectedIndex = cmbIndexes.Items.IndexOf(_manager.CurrentIndex)
             End If
         End If
         cmbIndexes.ResumeLayout(True)
@@ -1049,11 +1042,16 @@ Public Class ChooseInvoiceForm
 
         ' Nothing compares as 0 for Integer, so this only rejects year 0 or a year the manager
         ' does not list.
+        _manager.CurrentIndex = DirectCast(cmbIndexes.SelectedItem, String)
         If (year <> Nothing) AndAlso (_manager.Years.Contains(year)) Then
             _manager.CurrentYear = year
 
+            SetIndexes()
             SetCodAtts()
             SetCustomers()
+            SetDocTypes()
+            SetInvoices()
+            ChangedInvoice()
         End If
 
         AddHandlers()
@@ -1070,6 +1068,9 @@ Public Class ChooseInvoiceForm
             If _manager.CodAtts.Contains(codAtt) Then
                 _manager.CurrentCodAtt = codAtt
                 SetCustomers()
+                SetDocTypes()
+                SetInvoices()
+                ChangedInvoice()
             End If
         Else
             ' -1 tells the manager that no activity code is selected.
