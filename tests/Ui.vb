@@ -70,4 +70,65 @@ Public Module Ui
         Application.DoEvents()
     End Sub
 
+    Private _fileDialogAnswer As String
+
+    ''' <summary>The next file dialog gets fileName typed in and is confirmed.</summary>
+    Public Sub AnswerFileDialog(ByVal fileName As String)
+        _fileDialogAnswer = fileName
+    End Sub
+
+    Private Sub AnswerTick(ByVal sender As Object, ByVal e As EventArgs) Handles _closer.Tick
+        If _fileDialogAnswer Is Nothing Then Return
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+            If f.GetType().Name = "DialogForm" Then
+                Dim controls As Control() = f.Controls.Cast(Of Control)().ToArray()
+                Dim name As ComboBox = controls.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown AndAlso c.GetType() Is GetType(ComboBox))
+                name.Text = _fileDialogAnswer
+                _fileDialogAnswer = Nothing
+                controls.OfType(Of Button)().First(Function(b) b.Text = "Save" OrElse b.Text = "Open").PerformClick()
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Opens the form on invoice 1/A of ALFA 2026 and fills the issuer as a user types it, so the
+    ''' firm gets its settings.
+    ''' </summary>
+    Public Function OpenOnFirstInvoice() As ChooseInvoiceForm
+        Dim form As ChooseInvoiceForm = OpenMainForm()
+        Pick(form.cmbFirms, "ALFA")
+        Pick(form.cmbYear, "2026")
+        Pick(form.cmbIndexes, "001")
+        Pick(form.cmbCustomer, "(C001) Rossi Forniture Srl")
+        Dim a As AnagraficaControl = form.AnagraficaControl1
+        a.txtRagSoc.Text = "ALFA Impianti Srl"
+        a.txtAddress.Text = "Via Verdi"
+        a.txtNumCiv.Text = "3"
+        a.txtTown.Text = "Milano"
+        a.txtCAP.Text = "20100"
+        a.txtProv.Text = "MI"
+        a.txtPartitaIVA.Text = "01234567897"
+        a.txtFiscalCode.Text = "01234567897"
+        Leave(a.txtPartitaIVA)
+        form.TrasmissionControl1.chkTrasmitterIsEmitter.Checked = True
+        Leave(form.TrasmissionControl1.chkTrasmitterIsEmitter)
+        Pick(form.cmbTipoDoc, "N")
+        Pick(form.cmbTipoDoc, "F")
+        Return form
+    End Function
+
+    ''' <summary>Moves the focus into the control and out again, as a user does.</summary>
+    Public Sub Leave(ByVal c As Control)
+        Dim page As Control = c
+        Do Until page Is Nothing OrElse TypeOf page Is TabPage
+            page = page.Parent
+        Loop
+        If page IsNot Nothing Then DirectCast(page.Parent, TabControl).SelectedTab = DirectCast(page, TabPage)
+        c.FindForm().Activate()
+        c.Focus()
+        Application.DoEvents()
+        DirectCast(c.FindForm(), ChooseInvoiceForm).txtPreview.Focus()
+        Application.DoEvents()
+    End Sub
+
 End Module

@@ -442,6 +442,12 @@ Public Class FirmPrefs
             _contratto.Write(child)
         End If
 
+        If Not _ordineAcquisto Is Nothing Then
+            child = mainNode.OwnerDocument.CreateElement("ordineacquisto")
+            mainNode.AppendChild(child)
+            _ordineAcquisto.Write(child)
+        End If
+
         ObraNor.XMLUtilities.SetChildValue(mainNode, "CodiceDestinario", _codiceDestinatario)
         ObraNor.XMLUtilities.SetChildValue(mainNode, "ProgressivoUnivoco", _progressivoUnivoco)
 

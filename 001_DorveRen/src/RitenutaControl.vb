@@ -7,6 +7,7 @@ Public Class RitenutaControl
         InitializeComponent()
 
         ' Aggiungere le eventuali istruzioni di inizializzazione dopo la chiamata a InitializeComponent().
+        SetControls()
         AddHandlers()
     End Sub
 
@@ -40,8 +41,13 @@ Public Class RitenutaControl
         End Set
     End Property
 
+    ''' <summary>
+    ''' The codes that the FatturaPA format allows for TipoRitenuta and CausalePagamento.
+    ''' </summary>
     Private Sub SetControls()
-
+        cmbTipoRitenuta.Items.AddRange(New Object() {"RT01", "RT02"})
+        cmbCausalePagamento.Items.AddRange(New Object() {"A", "B", "C", "D", "E", "G", "H", "I", "L", "L1", "M", "M1", "N",
+                                                         "O", "O1", "P", "Q", "R", "S", "T", "U", "V", "V1", "W", "X", "Y", "Z"})
     End Sub
 
     Private Sub ReadControls()

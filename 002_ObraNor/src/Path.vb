@@ -358,7 +358,7 @@ Public Class Path
         c = Len(path)
         Do While c
             ' Toglie caratteri finali
-            If Mid$(path, c, 1) = "\" Then
+            If Mid$(path, c, 1) = "\" OrElse Mid$(path, c, 1) = System.IO.Path.DirectorySeparatorChar Then
                 ' Il carattere non ? un delimitatore e viene quindi preso nella stringa
                 path = Mid$(path, 1, c - 1)
                 Exit Do
@@ -383,7 +383,7 @@ Public Class Path
         c = Len(path)
         Do While c
             ' Toglie caratteri finali
-            If Mid$(path, c, 1) = "\" Then
+            If Mid$(path, c, 1) = "\" OrElse Mid$(path, c, 1) = System.IO.Path.DirectorySeparatorChar Then
                 ' Il carattere non ? un delimitatore e viene quindi preso nella stringa
                 path = Mid$(path, c + 1)
                 Exit Do
