@@ -1,3 +1,5 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Runs the program's windows in the tests: the stand-in data, a private prefs folder, and
 ''' message boxes answered with OK from the test.
