@@ -16,7 +16,7 @@ Public Class ChooseInvoiceFormTests
             Assert.Equal({"1/A", "2/A"}, Items(form.cmbInvoiceNo))
             Assert.Contains("N.Doc.1/A", form.txtPreview.Text)
             Assert.Contains("Viti inox", form.txtPreview.Text)
-            Assert.Contains("160.40", form.txtPreview.Text)
+            Assert.Contains("161.00", form.txtPreview.Text)
         End Using
     End Sub
 

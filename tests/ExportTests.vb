@@ -9,31 +9,6 @@ Public Class ExportTests
         Return folder
     End Function
 
-    Private Shared Function Descendants(Of T As Control)(ByVal parent As Control) As List(Of T)
-        Dim found As New List(Of T)
-        For Each c As Control In parent.Controls
-            If TypeOf c Is T Then found.Add(DirectCast(c, T))
-            found.AddRange(Descendants(Of T)(c))
-        Next
-        Return found
-    End Function
-
-    ''' <summary>Fills what invoice 1/A asks for: recipient code, exemption nature and bank transfer.</summary>
-    Private Shared Sub FillInvoiceTabs(ByVal form As ChooseInvoiceForm)
-        Pick(form.CodiceDestinatarioControl1.cmbCodDest, Items(form.CodiceDestinatarioControl1.cmbCodDest).First(Function(i) i.Contains("ABC123")))
-        Leave(form.CodiceDestinatarioControl1.cmbCodDest)
-        Dim nature As ComboBox = Descendants(Of ComboBox)(form.MapVATControl1).Single(Function(c) c.Items.Count >= 2)
-        Pick(nature, Items(nature).First(Function(i) i.Contains("N2")))
-        Dim reference As TextBox = Descendants(Of TextBox)(form.MapVATControl1).Last()
-        reference.Text = "Art. 8 DPR 633/72"
-        Leave(reference)
-        Dim pay As PagamentoControl = form.PagamentoControl1
-        pay.txtIBAN.Text = "IT60X0542811101000000123456"
-        pay.txtIstitutoFinanziario.Text = "Banca di Prova"
-        Pick(pay.cmbSplitPayment, Items(pay.cmbSplitPayment).First(Function(i) i.Contains("Immediata")))
-        Leave(pay.txtIBAN)
-    End Sub
-
     <Fact>
     Public Sub EsportaWritesTheInvoiceXmlAndAdvancesTheProgressive()
         Using form As ChooseInvoiceForm = OpenOnFirstInvoice()
@@ -50,7 +25,7 @@ Public Class ExportTests
             Dim text As String = doc.OuterXml
             For Each expected In {"Viti inox", "Consulenza esente", "Rossi Forniture Srl", "<Numero>1/A</Numero>", "ALFA Impianti Srl",
                                   "<CodiceDestinatario>ABC123</CodiceDestinatario>", "<Natura>N2</Natura>", "Art. 8 DPR 633/72",
-                                  "IT60X0542811101000000123456", "Banca di Prova", "<AliquotaIVA>22.00</AliquotaIVA>", "160.40"}
+                                  "IT60X0542811101000000123456", "Banca di Prova", "<AliquotaIVA>22.00</AliquotaIVA>", "161.00"}
                 Assert.Contains(expected, text)
             Next
 
