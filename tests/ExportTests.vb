@@ -55,4 +55,60 @@ Public Class ExportTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub EachTabReachesTheXmlAndTheFirmSettingsAreKept()
+        Dim folder As String
+        Using form As ChooseInvoiceForm = OpenOnFirstInvoice()
+            folder = ChooseOutputFolder(form)
+            FillInvoiceTabs(form)
+            Dim r As RitenutaControl = form.RitenutaControl1
+            Pick(r.cmbTipoRitenuta, "RT02")
+            Pick(r.cmbCausalePagamento, "A")
+            r.txtRitenutaAliquota.Text = "20.00"
+            r.txtImportoRitenuta.Text = "10.00"
+            Leave(r.txtImportoRitenuta)
+            form.BolloControl1.txtNumBollo.Text = "B-1"
+            form.BolloControl1.txtImportoBollo.Text = "2.00"
+            Leave(form.BolloControl1.txtImportoBollo)
+            form.cigOrdineAcquistoControl.txtIdDocumento.Text = "ORD-7"
+            form.cigOrdineAcquistoControl.txtCUP.Text = "CUP70"
+            form.cigOrdineAcquistoControl.txtCIG.Text = "CIG70"
+            Leave(form.cigOrdineAcquistoControl.txtCIG)
+            form.cigContrattoControl.txtIdDocumento.Text = "CTR-3"
+            form.cigContrattoControl.txtCIG.Text = "CIG30"
+            Leave(form.cigContrattoControl.txtCIG)
+            form.btnExport.PerformClick()
+
+            Dim text As String = File.ReadAllText(Directory.GetFiles(folder).Single())
+            For Each expected In {"<TipoRitenuta>RT02</TipoRitenuta>", "<CausalePagamento>A</CausalePagamento>", "<ImportoRitenuta>10.00</ImportoRitenuta>",
+                                  "<NumeroBollo>B-1</NumeroBollo>", "<ImportoBollo>2.00</ImportoBollo>",
+                                  "<IdDocumento>ORD-7</IdDocumento>", "<CodiceCUP>CUP70</CodiceCUP>", "<CodiceCIG>CIG70</CodiceCIG>",
+                                  "<IdDocumento>CTR-3</IdDocumento>", "<CodiceCIG>CIG30</CodiceCIG>"}
+                Assert.Contains(expected, text)
+            Next
+            Dim doc As New XmlDocument()
+            doc.LoadXml(text)
+            Assert.Equal("01234567897", doc.SelectSingleNode("//DatiTrasmissione/IdTrasmittente/IdCodice").InnerText)
+            Dim saved As New Prefs()
+            saved.Load()
+            Assert.Equal("ORD-7", saved.Firm("ALFA").OrdineAcquisto.IdDocumento)
+
+            Pick(form.cmbFirms, "BETA")
+            Assert.Equal("", form.AnagraficaControl1.txtRagSoc.Text)
+            Pick(form.cmbFirms, "ALFA")
+            Assert.Equal("ALFA Impianti Srl", form.AnagraficaControl1.txtRagSoc.Text)
+            form.Close()
+        End Using
+
+        Using restarted As New ChooseInvoiceForm()
+            restarted.Show()
+            Application.DoEvents()
+            Assert.Equal("ALFA", CStr(restarted.cmbFirms.SelectedItem))
+            Assert.Equal("ALFA Impianti Srl", restarted.AnagraficaControl1.txtRagSoc.Text)
+            Assert.Equal("RT02", CStr(restarted.RitenutaControl1.cmbTipoRitenuta.SelectedItem))
+            Assert.Equal("B-1", restarted.BolloControl1.txtNumBollo.Text)
+            Assert.Contains(folder, restarted.lblFullPath.Text)
+        End Using
+    End Sub
+
 End Class
