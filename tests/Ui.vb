@@ -43,7 +43,8 @@ Public Module Ui
     Private Sub CloseTick(ByVal sender As Object, ByVal e As EventArgs) Handles _closer.Tick
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
             If f.GetType().Name = "MessageBoxForm" Then
-                Messages.Add(String.Join(" ", f.Controls.Cast(Of Control)().Select(Function(c) c.Text)) & " " & f.Text)
+                Dim text As Reflection.FieldInfo = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                Messages.Add(f.Text & ": " & CStr(text?.GetValue(f)))
                 f.DialogResult = DialogResult.OK
                 f.Close()
             End If
