@@ -60,11 +60,11 @@ Partial Public Class ExcelBIFF8Writer
         Next
     End Sub
     ''' <summary>
-    ''' Encoded with the system ANSI code page, so the byte count equals the character count only
-    ''' under a single-byte code page.
+    ''' One byte per character, the low byte of each UTF-16 code unit (Latin-1), as BIFF8 stores a
+    ''' compressed string.
     ''' </summary>
     Public Shared Sub CopyMemory(ByRef b As Byte(), ByRef offset As Int32, ByVal value As String)
-        Dim src As Byte() = System.Text.Encoding.Default.GetBytes(value)
+        Dim src As Byte() = System.Text.Encoding.GetEncoding(28591).GetBytes(value)
         For i As Int32 = 0 To src.Length - 1
             b(offset + i) = src(i)
         Next
