@@ -147,10 +147,13 @@ Public Class ColumnNode
     End Sub
 
 
-    Public ReadOnly Property Packager() As ColumnPackager
+    Public Property Packager() As ColumnPackager
         Get
             Return _packager
         End Get
+        Friend Set(ByVal value As ColumnPackager)
+            _packager = value
+        End Set
     End Property
 
     Public Property Field() As String

@@ -89,6 +89,7 @@ Public Class ColumnPackager
                 n.AddChild(corresponding(c.ChildIndex(j)))
             Next
             c = Nothing
+            n.Packager = Me
             _tmpColumns.Add(n)
         Next
         Dim c2 As ColumnNode
@@ -125,6 +126,7 @@ Public Class ColumnPackager
         As ColumnNode
         Dim n As New ColumnNode(inField, inHeader, inWidth, _
                                 visible, content, formatting, assignedWidth, description, cellStyle, headerStyle)
+        n.Packager = Me
         _tmpColumns.Add(n)
         Return n
     End Function
