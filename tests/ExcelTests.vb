@@ -25,6 +25,12 @@ Public Class ExcelTests
                         strings.Add(If(wide, Encoding.Unicode.GetString(data, q + 3, chars * 2), Encoding.GetEncoding(28591).GetString(data, q + 3, chars)))
                         q += 3 + If(wide, chars * 2, chars)
                     Next
+                Case &H14, &H15
+                    If length > 0 Then
+                        Dim chars As Integer = BitConverter.ToUInt16(data, p)
+                        Dim wide As Boolean = (data(p + 2) And 1) = 1
+                        cells(If(type = &H14, "header", "footer")) = If(wide, Encoding.Unicode.GetString(data, p + 3, chars * 2), Encoding.GetEncoding(28591).GetString(data, p + 3, chars))
+                    End If
                 Case &HFD : cells(key) = strings(BitConverter.ToInt32(data, p + 6))
                 Case &H203 : cells(key) = BitConverter.ToDouble(data, p + 6)
                 Case &H27E
@@ -49,6 +55,10 @@ Public Class ExcelTests
         w.WriteCell(2, 1, 3.25, decimals)
         w.WriteCell(2, 2, New Date(2026, 12, 15))
         w.WriteCell(3, 3, "fine")
+        w.Sheet.Header.StartCenterSection()
+        w.Sheet.Header.AddText("Vendite")
+        w.Sheet.Footer.StartRightSection()
+        w.Sheet.Footer.AddPageNumber()
         w.Close()
 
         Dim cells = ReadCells(file)
@@ -57,7 +67,9 @@ Public Class ExcelTests
         Assert.Equal(3.25, cells("1,0"))
         Assert.Equal(New Date(2026, 12, 15).ToOADate(), cells("1,1"))
         Assert.Equal("fine", cells("2,2"))
-        Assert.Equal(5, cells.Count)
+        Assert.Equal("&CVendite", cells("header"))
+        Assert.Equal("&R&P", cells("footer"))
+        Assert.Equal(7, cells.Count)
     End Sub
 
     <Fact>

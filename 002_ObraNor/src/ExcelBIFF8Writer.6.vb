@@ -1309,10 +1309,11 @@ Partial Public Class ExcelBIFF8Writer
             offset = 2
             CopyMemory(retval, offset, RecLen - 4)
             offset = 4
-            ' This is the count of bytes from offset 7 to the end, which is the data length plus
-            ' one. For 10 data bytes, RecLen is 18, offset 2 gets 14, offset 4 gets 11, the data
-            ' fills 7 to 16 and byte 17 stays zero.
-            CopyMemory(retval, offset, RecLen - 7)
+            ' The string: its count of characters, the flag 1 for UTF-16 and the data. For 10 data
+            ' bytes, RecLen is 18, offset 2 gets 14, offset 4 gets 5, the data fills 7 to 16 and
+            ' byte 17 stays zero.
+            CopyMemory(retval, offset, CShort(mHeader.Length \ 2))
+            retval(6) = 1
             offset = 7
             CopyMemory(retval, offset, mHeader)
             Return retval
@@ -1344,7 +1345,8 @@ Partial Public Class ExcelBIFF8Writer
             offset = 2
             CopyMemory(retval, offset, RecLen - 4)
             offset = 4
-            CopyMemory(retval, offset, RecLen - 7)
+            CopyMemory(retval, offset, CShort(mFooter.Length \ 2))
+            retval(6) = 1
             offset = 7
             CopyMemory(retval, offset, mFooter)
             Return retval
