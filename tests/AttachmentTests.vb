@@ -17,9 +17,7 @@ Public Class AttachmentTests
     <Fact>
     Public Sub AllegatiAddsRefusesDeletesAndEmbedsTheFiles()
         Using form As ChooseInvoiceForm = OpenOnFirstInvoice()
-            Dim out As String = NewTempFolder()
-            AnswerFileDialog(System.IO.Path.Combine(out, "file.xml"))
-            form.btnChoosePath.PerformClick()
+            Dim out As String = ChooseOutputFolder(form)
             FillInvoiceTabs(form)
             Dim files As String = NewTempFolder()
             Dim a As AttachmentControl = form.AttachmentControl1

@@ -2,13 +2,6 @@ Imports System.Xml
 
 Public Class ExportTests
 
-    Private Shared Function ChooseOutputFolder(ByVal form As ChooseInvoiceForm) As String
-        Dim folder As String = NewTempFolder()
-        AnswerFileDialog(System.IO.Path.Combine(folder, "file.xml"))
-        form.btnChoosePath.PerformClick()
-        Return folder
-    End Function
-
     <Fact>
     Public Sub EsportaWritesTheInvoiceXmlAndAdvancesTheProgressive()
         Using form As ChooseInvoiceForm = OpenOnFirstInvoice()

@@ -18,9 +18,7 @@ Public Class PreviewTests
 
             ' The browser control has no engine here: the HTML is what the embedded stylesheet makes
             ' of the exported invoice.
-            Dim folder As String = NewTempFolder()
-            AnswerFileDialog(System.IO.Path.Combine(folder, "file.xml"))
-            form.btnChoosePath.PerformClick()
+            Dim folder As String = ChooseOutputFolder(form)
             FillInvoiceTabs(form)
             form.btnExport.PerformClick()
             Dim html As New MemoryStream()

@@ -159,4 +159,12 @@ Public Module Ui
         Leave(pay.txtIBAN)
     End Sub
 
+    ''' <summary>Chooses a new empty output folder with Percorso, as a user does.</summary>
+    Public Function ChooseOutputFolder(ByVal form As ChooseInvoiceForm) As String
+        Dim folder As String = NewTempFolder()
+        AnswerFileDialog(System.IO.Path.Combine(folder, "file.xml"))
+        form.btnChoosePath.PerformClick()
+        Return folder
+    End Function
+
 End Module
