@@ -31,4 +31,54 @@ Public Class WindowTests
         End Using
     End Sub
 
+    ''' <summary>Types into the next LoginWindow and presses the named button.</summary>
+    Private Shared Function AnswerLogin(ByVal user As String, ByVal password As String, ByVal button As String) As Timer
+        Dim t As New Timer() With {.Interval = 200}
+        AddHandler t.Tick, Sub()
+                               For Each w As LoginWindow In Application.OpenForms.OfType(Of LoginWindow)().ToArray()
+                                   w.Controls.Find("txtUserName", True)(0).Text = user
+                                   w.Controls.Find("txtPwd", True)(0).Text = password
+                                   DirectCast(w.Controls.Find(button, True)(0), Button).PerformClick()
+                               Next
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
+    <Fact>
+    Public Sub LoginReturnsTheTypedValuesOnOkOnly()
+        Dim login As String = "vecchio@esempio.it", password As String = "x"
+        Using AnswerLogin(" mario@esempio.it ", "segreta", "btnOK")
+            Assert.True(LoginWindow.HandleDialog(Nothing, login, password))
+        End Using
+        Assert.Equal("mario@esempio.it", login)
+        Assert.Equal("segreta", password)
+        Using AnswerLogin("altro@esempio.it", "altra", "btnCancel")
+            Assert.False(LoginWindow.HandleDialog(Nothing, login, password))
+        End Using
+        Assert.Equal("mario@esempio.it", login)
+    End Sub
+
+    <Fact>
+    Public Sub AboutDialogHidesItselfWhenAskedTo()
+        Using picture As New System.Drawing.Bitmap(200, 100)
+            Dim started As Date = Now
+            Assert.True(AboutDialog.HandleDialog(Nothing, picture, "DorveRen 1.0", True))
+            Assert.True((Now - started).TotalSeconds < 10)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RalnoTorKeepsChecksByText()
+        Using list As New RalnoTor()
+            list.Strings = {"uno", "due", "tre"}
+            list.CheckedStrings = {"due"}
+            list.Strings = {"zero", "due", "tre"}
+            Assert.Equal({"zero", "due", "tre"}, list.Items.Cast(Of String)().ToArray())
+            Assert.Equal({"due"}, list.CheckedStrings)
+            list.Strings = {"uno"}
+            Assert.Empty(list.CheckedStrings)
+        End Using
+    End Sub
+
 End Class
