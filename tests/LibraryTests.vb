@@ -35,4 +35,34 @@ Public Class LibraryTests
         Assert.Equal("file.xml", ObraNor.Path.GetName(sep & "tmp" & sep & "file.xml"))
     End Sub
 
+    <Fact>
+    Public Sub TextHelpersAlignNameAndDate()
+        Assert.Equal("   12", Str.Align("12", 5))
+        Assert.Equal("12   ", Str.Align("12", 5, Str.AlignCodes.Left))
+        Assert.Equal("345", Str.Align("12345", 3))
+        Assert.Equal("Experiment 3", Str.CreateNewName("Experiment 1", {"Experiment", "experiment 2"}))
+        Assert.Equal("2026/03/07 09:05:02", Formats.GetDateStr(New Date(2026, 3, 7, 9, 5, 2)))
+    End Sub
+
+    <Fact>
+    Public Sub EmailAddressesAreChecked()
+        Assert.True(NetUtilities.TestEmail(" mario.rossi@esempio.it "))
+        Assert.False(NetUtilities.TestEmail(""))
+        Assert.False(NetUtilities.TestEmail("mario.rossi@esempio"))
+        Assert.False(NetUtilities.TestEmail("mario rossi@esempio.it"))
+    End Sub
+
+    <Fact>
+    Public Sub RegistryKeysAndValuesUnderTheCurrentUser()
+        Dim key As String = "Software\DorveRenTest" & Guid.NewGuid().ToString("N")
+        Assert.True(ObraNor.Registry.CreateKey(key))
+        Assert.True(ObraNor.Registry.SetValue(key, "Cartella", "C:\Fatture"))
+        Dim value As String = Nothing
+        Assert.True(ObraNor.Registry.GetValue(key, "Cartella", value))
+        Assert.Equal("C:\Fatture", value)
+        Assert.True(ObraNor.Registry.DeleteValue(key, "Cartella"))
+        Assert.False(ObraNor.Registry.GetValue(key, "Cartella", value))
+        Assert.True(ObraNor.Registry.DeleteKey(key, True))
+    End Sub
+
 End Class
