@@ -65,4 +65,27 @@ Public Class LibraryTests
         Assert.True(ObraNor.Registry.DeleteKey(key, True))
     End Sub
 
+    <Fact>
+    Public Sub FilesAreCreatedCopiedMovedAndDeleted()
+        Dim root As String = NewTempFolder()
+        Dim folder As String = System.IO.Path.Combine(root, "a", "b")
+        Assert.True(ObraNor.Path.CreatePath(folder))
+        Assert.True(ObraNor.Path.IsDirectory(folder))
+        Dim report As String = System.IO.Path.Combine(folder, "report.txt")
+        File.WriteAllText(report, "uno")
+        Assert.True(ObraNor.Path.IsFile(report))
+        Assert.EndsWith("report_1.txt", ObraNor.Path.GetFreeFileName(report))
+        Dim copy As String = System.IO.Path.Combine(root, "c", "copia.txt")
+        Assert.True(ObraNor.Path.CopyFile(report, copy, False))
+        Assert.False(ObraNor.Path.CopyFile(report, copy, False))
+        Dim moved As String = System.IO.Path.Combine(root, "spostato.txt")
+        Assert.True(ObraNor.Path.MoveFile(copy, moved, False))
+        Assert.False(ObraNor.Path.IsFile(copy))
+        Assert.Equal("uno", File.ReadAllText(moved))
+        Assert.True(ObraNor.Path.KillFile(moved))
+        Assert.True(ObraNor.Path.KillDirectory(System.IO.Path.Combine(root, "a"), True))
+        Assert.False(ObraNor.Path.IsDirectory(folder))
+        Assert.False(ObraNor.Path.IsFile(""))
+    End Sub
+
 End Class
