@@ -88,4 +88,36 @@ Public Class LibraryTests
         Assert.False(ObraNor.Path.IsFile(""))
     End Sub
 
+    <Fact>
+    Public Sub AsciiFieldsAndLinesRoundTrip()
+        Dim file As String = System.IO.Path.Combine(NewTempFolder(), "dati.txt")
+        Using w As New AsciiWriter(file, False, System.Text.Encoding.UTF8)
+            w.Separator = ";"
+            w.ForcePoint = True
+            w.Write("Città", 12, 3.5, True)
+            w.WriteLine("riga libera")
+        End Using
+        Dim text As String = Nothing, number As Integer, value As Double, flag As Boolean, line As String = Nothing
+        Using r As New AsciiReader(file, System.Text.Encoding.UTF8)
+            r.Separator = ";"
+            r.ForcePoint = True
+            r.Read(text)
+            r.Read(number)
+            r.Read(value)
+            r.Read(flag)
+            r.ReadLine(line)
+            Assert.True(r.EOF)
+        End Using
+        Assert.Equal("Città", text)
+        Assert.Equal(12, number)
+        Assert.Equal(3.5, value)
+        Assert.True(flag)
+        Assert.Equal("riga libera", line)
+
+        Dim lines As String() = Nothing
+        AsciiWriter.WriteAllLines(file, {"uno", "due"})
+        AsciiReader.ReadAllLines(file, lines)
+        Assert.Equal({"uno", "due"}, lines)
+    End Sub
+
 End Class

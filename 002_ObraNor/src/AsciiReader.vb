@@ -294,7 +294,7 @@ Public Class AsciiReader
     ''' <summary>Dispose</summary>
     ''' <remarks></remarks>
     Public Sub Dispose() Implements IDisposable.Dispose
-        Me.Finalize()
+        Close()
         System.GC.SuppressFinalize(Me)
     End Sub
 End Class

@@ -262,7 +262,7 @@ Public Class AsciiWriter
     End Function
 
     Public Sub Dispose() Implements System.IDisposable.Dispose
-        Me.Finalize()
+        Close()
         GC.SuppressFinalize(Me)
     End Sub ' IDisposable.Dispose
 
