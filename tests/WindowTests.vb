@@ -81,4 +81,33 @@ Public Class WindowTests
         End Using
     End Sub
 
+    Private Class StoppableProgress
+        Inherits ProgressDialog
+
+        Public Stopped As Integer
+
+        Protected Overrides Sub OnAbortClicked()
+            Stopped += 1
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub ProgressDialogShowsTheLogTheBarAndItsStopButton()
+        ProgressDialog.ShowModeless(Nothing)
+        Dim d As ProgressDialog = Application.OpenForms.OfType(Of ProgressDialog)().Single()
+        ProgressDialog.Append("primo passo")
+        ProgressDialog.Progress(0.25)
+        Assert.Contains("primo passo", d.Controls.Find("txtLog", True)(0).Text)
+        Assert.Equal(2500, DirectCast(d.Controls.Find("ProgressBar1", True)(0), ProgressBar).Value)
+        ProgressDialog.HideModeless()
+        Assert.False(d.Visible)
+        d.Close()
+
+        Using s As New StoppableProgress()
+            s.Show()
+            DirectCast(s.Controls.Find("btnAbort", True)(0), Button).PerformClick()
+            Assert.Equal(1, s.Stopped)
+        End Using
+    End Sub
+
 End Class
