@@ -110,4 +110,22 @@ Public Class WindowTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub WindowBoundsAreSavedRestoredAndCentred()
+        Using first As New Form() With {.StartPosition = FormStartPosition.Manual}, second As New Form() With {.StartPosition = FormStartPosition.Manual}
+            first.Show()
+            first.DesktopBounds = New System.Drawing.Rectangle(40, 50, 300, 200)
+            Application.DoEvents()
+            Dim prefs As New PrefsBase()
+            prefs.SaveDesktopBounds(first)
+            second.Show()
+            prefs.LoadDesktopBounds(second)
+            Application.DoEvents()
+            Assert.Equal(first.DesktopBounds, second.DesktopBounds)
+
+            FormUtility.Center(second, New System.Drawing.Rectangle(0, 0, 1000, 800))
+            Assert.Equal(New System.Drawing.Point(500 - second.Width \ 2, 400 - second.Height \ 2), second.Location)
+        End Using
+    End Sub
+
 End Class
