@@ -52,4 +52,28 @@ Public Class GeomTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SignedAreaAndConvexity()
+        Dim square As Point2D() = {New Point2D(0, 0), New Point2D(0, 1), New Point2D(1, 1), New Point2D(1, 0)}
+        Assert.Equal(1.0, System.Math.Abs(Point2Ds.GetSignedArea(square)), 9)
+        Assert.Equal(-Point2Ds.GetSignedArea(square), Point2Ds.GetSignedArea(square.Reverse().ToArray()), 9)
+        Dim l As New Polygon2D()
+        For Each p In {New Point2D(0, 0), New Point2D(2, 0), New Point2D(2, 1), New Point2D(1, 1), New Point2D(1, 2), New Point2D(0, 2)}
+            l.AddPoint(p.X, p.Y)
+        Next
+        Assert.False(l.IsConvex())
+        Assert.Equal(3.0, System.Math.Abs(l.GetSignedArea()), 9)
+    End Sub
+
+    <Fact>
+    Public Sub RotatedFrameMapsLocalToGlobalAndBack()
+        Dim frame As New Trans2D(1, 2, System.Math.PI / 2)
+        Dim g As Point2D = frame.PointGlobal(1, 0)
+        Assert.Equal(1.0, g.X, 9)
+        Assert.Equal(3.0, g.Y, 9)
+        Dim back As Point2D = frame.PointLocal(g)
+        Assert.Equal(1.0, back.X, 9)
+        Assert.Equal(0.0, back.Y, 9)
+    End Sub
+
 End Class
