@@ -74,7 +74,7 @@ Public Class BaseWindow
 
     ''' <summary>
     ''' A Nothing result is allowed. EnableCommand and ExecuteCommand then fall back to their own
-    ''' handling, which covers only Exit.
+    ''' handling, which covers only Quit.
     ''' </summary>
     Protected Overridable Function CreateCommander() As BaseWindowCommander
         Return New BaseWindowCommander(Me)
@@ -270,7 +270,7 @@ Public Class BaseWindow
     End Sub
 
     ''' <summary>
-    ''' The commander gets the first say. Only if it does not handle the code does Exit default to
+    ''' The commander gets the first say. Only if it does not handle the code does Quit default to
     ''' enabled. The return value is the handled flag, and the ByRef argument is the enabled flag.
     ''' </summary>
     Protected Overridable Function EnableCommand(ByVal code As Integer, ByRef enabled As Boolean) As Boolean
@@ -298,7 +298,7 @@ Public Class BaseWindow
             processed = _commander.ExecuteCommand(code, Me.Enabled)
         End If
 
-        ' Refreshing after the commander lets enabled states reflect the command's effect. Exit is
+        ' Refreshing after the commander lets enabled states reflect the command's effect. Quit is
         ' skipped because the window is closing, either through the commander or through the
         ' fallback below.
         If code <> CommandCodes.Quit Then RefreshCommands()
