@@ -5,6 +5,8 @@ Public Class WindowTests
 
         Public QuitItem As ToolStripMenuItem
         Public CopyItem As ToolStripMenuItem
+        Public QuitButton As ToolStripItem
+        Public CopyButton As ToolStripItem
 
         Public Sub New()
             Initialize()
@@ -16,16 +18,58 @@ Public Class WindowTests
             CopyItem = AddMenuItem(file, "Copia", False, CommandCodes.Copy)
             QuitItem = AddMenuItem(file, "Esci", True, CommandCodes.Quit)
         End Sub
+
+        Protected Overrides Sub SetupToolbar()
+            MyBase.SetupToolbar()
+            mImagesList.Images.Add(New System.Drawing.Bitmap(32, 32))
+            CopyButton = AddToolbarButton("Copia", 0, CommandCodes.Copy)
+            QuitButton = AddToolbarButton("Esci", 0, CommandCodes.Quit)
+        End Sub
+
+        Public ReadOnly Property InfoText As String
+            Get
+                Return InfoPanel.Text
+            End Get
+        End Property
+
+        Public ReadOnly Property Bar As ProgressBar
+            Get
+                Return StatusBar.Controls.OfType(Of ProgressBar)().Single()
+            End Get
+        End Property
     End Class
 
     <Fact>
-    Public Sub QuitIsEnabledAndClosesTheWindowFromTheMenu()
+    Public Sub CommandsAreEnabledInMenuAndToolbarAndQuitClosesFromTheMenu()
         Using w As New AppWindow()
             w.Show()
             Application.DoEvents()
             Assert.True(w.QuitItem.Enabled)
             Assert.False(w.CopyItem.Enabled)
+            Assert.True(w.QuitButton.Enabled)
+            Assert.False(w.CopyButton.Enabled)
             w.QuitItem.PerformClick()
+            Application.DoEvents()
+            Assert.False(w.Visible)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ToolbarRunsCommandsAndTheStatusBarShowsTextAndProgress()
+        Using w As New AppWindow()
+            w.Show()
+            w.ShowInfoMessage("Lettura fatture")
+            Assert.Equal("Lettura fatture", w.InfoText)
+            Assert.False(w.Bar.Visible)
+            w.ShowProgressBar = True
+            w.ProgressAdvance = 0.375
+            Assert.True(w.Bar.Visible)
+            Assert.Equal(38, w.Bar.Value)
+            Assert.Equal(0.375, w.ProgressAdvance)
+            w.ShowProgressBar = False
+            Assert.False(w.Bar.Visible)
+            Assert.Equal(0.0, w.ProgressAdvance)
+            ClickAt(w.QuitButton.Owner, w.QuitButton.Bounds.X + 5, w.QuitButton.Bounds.Y + 5)
             Application.DoEvents()
             Assert.False(w.Visible)
         End Using
@@ -66,6 +110,76 @@ Public Class WindowTests
             Assert.True(AboutDialog.HandleDialog(Nothing, picture, "DorveRen 1.0", True))
             Assert.True((Now - started).TotalSeconds < 10)
         End Using
+    End Sub
+
+    ''' <summary>Runs action once on the next open form whose type has the given name.</summary>
+    Private Shared Function WhenOpen(ByVal typeName As String, ByVal action As Action(Of Form)) As Timer
+        Dim t As New Timer() With {.Interval = 200}
+        AddHandler t.Tick, Sub()
+                               Dim f As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(o) o.GetType().Name = typeName)
+                               If f Is Nothing Then Return
+                               t.Stop()
+                               action(f)
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
+    ''' <summary>
+    ''' Calls the control's protected handler with the event the window system would deliver (Xvfb
+    ''' has no window manager to route real input).
+    ''' </summary>
+    Private Shared Sub Deliver(ByVal target As Control, ByVal handler As String, ByVal e As EventArgs)
+        target.GetType().GetMethod(handler, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(target, {e})
+    End Sub
+
+    ''' <summary>Delivers a left click at the point, in the control's coordinates.</summary>
+    Private Shared Sub ClickAt(ByVal target As Control, ByVal x As Integer, ByVal y As Integer)
+        Dim e As New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)
+        For Each handler As String In {"OnMouseMove", "OnMouseDown", "OnMouseUp", "OnClick"}
+            Deliver(target, handler, e)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AboutDialogShowsPictureAndTextAndClosesOnClickOrKey()
+        Using picture As New System.Drawing.Bitmap(200, 100)
+            Dim shown As String = Nothing
+            Using WhenOpen("AboutDialog", Sub(f)
+                                              Dim box As PictureBox = DirectCast(f.Controls.Find("PictureBox1", True)(0), PictureBox)
+                                              shown = f.Controls.Find("lblInfo", True)(0).Text & If(box.Image Is picture, " with picture", "")
+                                              ClickAt(box, 5, 5)
+                                          End Sub)
+                Assert.True(AboutDialog.HandleDialog(Nothing, picture, "DorveRen 1.0", False))
+            End Using
+            Assert.Equal("DorveRen 1.0 with picture", shown)
+            For Each key As Keys In {Keys.Enter, Keys.Escape}
+                Using WhenOpen("AboutDialog", Sub(f) Deliver(f, "OnKeyUp", New KeyEventArgs(key)))
+                    Assert.True(AboutDialog.HandleDialog(Nothing, picture, "DorveRen 1.0", False))
+                End Using
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ColorDialogReturnsThePickedColourOnOkOnly()
+        Dim colour As System.Drawing.Color = System.Drawing.Color.Red
+        Using WhenOpen("DialogForm", Sub(f) Descendants(Of Button)(f).First(Function(b) b.Text = "Cancel").PerformClick())
+            Assert.False(Dialog.Color(colour))
+        End Using
+        Assert.Equal(System.Drawing.Color.Red.ToArgb(), colour.ToArgb())
+        Dim picked As System.Drawing.Color
+        Using WhenOpen("DialogForm", Sub(f)
+                                         Dim cell As Control = Descendants(Of Control)(f).Where(Function(c) c.GetType().Name = "SmallColorControl").ElementAt(20)
+                                         ClickAt(cell, 3, 3)
+                                         Dim rgb As List(Of TextBox) = Descendants(Of TextBox)(f)
+                                         picked = System.Drawing.Color.FromArgb(CInt(rgb(3).Text), CInt(rgb(4).Text), CInt(rgb(5).Text))
+                                         Descendants(Of Button)(f).First(Function(b) b.Text = "OK").PerformClick()
+                                     End Sub)
+            Assert.True(Dialog.Color(colour))
+        End Using
+        Assert.NotEqual(System.Drawing.Color.Red.ToArgb(), picked.ToArgb())
+        Assert.Equal(picked.ToArgb(), colour.ToArgb())
     End Sub
 
     <Fact>
