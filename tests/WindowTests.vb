@@ -183,6 +183,20 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub FileDialogsLeaveTheNameAloneOnCancel()
+        Dim name As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "fattura.xml")
+        Dim names As String() = {name}
+        Using WhenOpen("DialogForm", Sub(f) Descendants(Of Button)(f).First(Function(b) b.Text = "Cancel").PerformClick())
+            Assert.False(Dialog.SaveFile("Salva", name, "XML|*.xml", 1, name))
+        End Using
+        Using WhenOpen("DialogForm", Sub(f) Descendants(Of Button)(f).First(Function(b) b.Text = "Cancel").PerformClick())
+            Assert.False(Dialog.OpenFile("Apri", name, "XML|*.xml", 1, names))
+        End Using
+        Assert.Equal(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "fattura.xml"), name)
+        Assert.Equal({name}, names)
+    End Sub
+
+    <Fact>
     Public Sub RalnoTorKeepsChecksByText()
         Using list As New RalnoTor()
             list.Strings = {"uno", "due", "tre"}
