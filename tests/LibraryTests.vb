@@ -192,6 +192,21 @@ Public Class LibraryTests
         Assert.Equal("C:\Fatture", value)
         Assert.True(ObraNor.Registry.DeleteValue(key, "Cartella"))
         Assert.False(ObraNor.Registry.GetValue(key, "Cartella", value))
+
+        Dim firm As String = key & "\Ditte\ALFA"
+        Assert.True(ObraNor.Registry.SetValue(firm, "CartellaFatture", "C:\ALFA"))
+        Assert.True(ObraNor.Registry.SetValue(key & "\Ditte", "CartellaModelli", "C:\Modelli"))
+        Dim found As String = Nothing, name As String = Nothing
+        Assert.True(ObraNor.Registry.SearchKey(key, "alfa", found))
+        Assert.Equal(firm, found, ignoreCase:=True)
+        Assert.True(ObraNor.Registry.SearchFirstValue(key, "cartellafatture", found, name, value))
+        Assert.Equal(firm, found, ignoreCase:=True)
+        Assert.Equal("C:\ALFA", value)
+        Dim keys As String() = Nothing, names As String() = Nothing, values As String() = Nothing
+        Assert.Equal(2, ObraNor.Registry.SearchAllValues(key, "Cartella", keys, names, values, False))
+        Assert.Equal({"C:\ALFA", "C:\Modelli"}, values.OrderBy(Function(v) v).ToArray())
+        Assert.Equal(0, ObraNor.Registry.SearchAllValues(key, "Cartella", keys, names, values))
+        Assert.False(ObraNor.Registry.DeleteKey(key, False))
         Assert.True(ObraNor.Registry.DeleteKey(key, True))
     End Sub
 
