@@ -2,7 +2,7 @@ Imports System.Xml
 
 Public Class LibraryTests
 
-    Private Class FlagPrefs
+    Private Class SamplePrefs
         Inherits PrefsBase
 
         Public Function RoundTrip(ByVal saved As Boolean(), ByVal loaded As Boolean()) As Boolean()
@@ -50,7 +50,7 @@ Public Class LibraryTests
 
     <Fact>
     Public Sub PrefsKeepBooleanArraysAndTheLongerLength()
-        Dim prefs As New FlagPrefs()
+        Dim prefs As New SamplePrefs()
         Assert.Equal({True, False, True}, prefs.RoundTrip({True, False, True}, Nothing))
         Assert.Equal({False, True, False, False}, prefs.RoundTrip({False, True}, New Boolean(3) {}))
     End Sub
@@ -61,20 +61,20 @@ Public Class LibraryTests
             form.Show()
             form.DesktopBounds = New System.Drawing.Rectangle(40, 50, 300, 200)
             Application.DoEvents()
-            Dim saved As New FlagPrefs()
+            Dim saved As New SamplePrefs()
             saved.SaveDesktopBounds(form)
             Dim doc As New XmlDocument()
             Dim root As XmlNode = doc.AppendChild(doc.CreateElement("prefs"))
             saved.SaveTo(root, {"ALFA", "BETA"}, {New Date(2026, 3, 7)})
-            Dim loaded As New FlagPrefs()
+            Dim loaded As New SamplePrefs()
             Dim names As String() = Nothing, days As String() = Nothing
             loaded.LoadFrom(root, names, days)
             Assert.Equal({"ALFA", "BETA"}, names)
             Assert.Equal({"2026-3-7"}, days)
-            Dim streamed As New FlagPrefs()
+            Dim streamed As New SamplePrefs()
             streamed.SaveDesktopBounds(form)
             Assert.Equal({"ALFA", "BETA"}, streamed.ThroughStream({"ALFA", "BETA"}))
-            For Each prefs As FlagPrefs In {loaded, streamed}
+            For Each prefs As SamplePrefs In {loaded, streamed}
                 form.DesktopBounds = New System.Drawing.Rectangle(0, 0, 100, 100)
                 prefs.LoadDesktopBounds(form)
                 Application.DoEvents()

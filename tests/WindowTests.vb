@@ -221,7 +221,8 @@ Public Class WindowTests
 
     <Fact>
     Public Sub ProgressDialogShowsTheLogTheBarAndItsStopButton()
-        ProgressDialog.ShowModeless(Nothing)
+        Dim prefs As New PrefsBase()
+        ProgressDialog.ShowModeless(prefs)
         Dim d As ProgressDialog = Application.OpenForms.OfType(Of ProgressDialog)().Single()
         ProgressDialog.Append("primo passo")
         ProgressDialog.Progress(0.25)
@@ -229,7 +230,13 @@ Public Class WindowTests
         Assert.Equal(2500, DirectCast(d.Controls.Find("ProgressBar1", True)(0), ProgressBar).Value)
         ProgressDialog.HideModeless()
         Assert.False(d.Visible)
+        d.Location = New System.Drawing.Point(60, 70)
         d.Close()
+        ProgressDialog.ShowModeless(prefs)
+        Dim again As ProgressDialog = Application.OpenForms.OfType(Of ProgressDialog)().Single()
+        Assert.NotSame(d, again)
+        Assert.Equal(New System.Drawing.Point(60, 70), again.Location)
+        again.Close()
 
         Using s As New StoppableProgress()
             s.Show()
@@ -239,20 +246,17 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub WindowBoundsAreSavedRestoredAndCentred()
-        Using first As New Form() With {.StartPosition = FormStartPosition.Manual}, second As New Form() With {.StartPosition = FormStartPosition.Manual}
-            first.Show()
-            first.DesktopBounds = New System.Drawing.Rectangle(40, 50, 300, 200)
-            Application.DoEvents()
-            Dim prefs As New PrefsBase()
-            prefs.SaveDesktopBounds(first)
-            second.Show()
-            prefs.LoadDesktopBounds(second)
-            Application.DoEvents()
-            Assert.Equal(first.DesktopBounds, second.DesktopBounds)
-
-            FormUtility.Center(second, New System.Drawing.Rectangle(0, 0, 1000, 800))
-            Assert.Equal(New System.Drawing.Point(500 - second.Width \ 2, 400 - second.Height \ 2), second.Location)
+    Public Sub FormsWithoutUsableSavedBoundsAreCentred()
+        Using form As New Form() With {.StartPosition = FormStartPosition.Manual}
+            form.Show()
+            Dim area As System.Drawing.Rectangle = Screen.PrimaryScreen.WorkingArea
+            For Each saved As String In {"", "1|1|0|40|50|300|200"}
+                form.DesktopBounds = New System.Drawing.Rectangle(0, 0, 300, 200)
+                FormUtility.SetDesktopBounds(form, saved)
+                Assert.Equal(New System.Drawing.Point(CInt(0.5 * (area.Width - 300)), CInt(0.5 * (area.Height - 200))), form.Location)
+            Next
+            FormUtility.Center(form, New System.Drawing.Rectangle(0, 0, 1000, 800))
+            Assert.Equal(New System.Drawing.Point(500 - form.Width \ 2, 400 - form.Height \ 2), form.Location)
         End Using
     End Sub
 
