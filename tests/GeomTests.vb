@@ -13,10 +13,7 @@ Public Class GeomTests
 
     <Fact>
     Public Sub PointInAnLShapedPolygon()
-        Dim l As New Polygon2D()
-        For Each p In {New Point2D(0, 0), New Point2D(2, 0), New Point2D(2, 1), New Point2D(1, 1), New Point2D(1, 2), New Point2D(0, 2)}
-            l.AddPoint(p.X, p.Y)
-        Next
+        Dim l As Polygon2D = Polygon(0, 0, 2, 0, 2, 1, 1, 1, 1, 2, 0, 2)
         Assert.True(l.PtInPolygonOld(0.5, 1.5, 0.001))
         Assert.True(l.PtInPolygonOld(1.5, 0.5, 0.001))
         Assert.False(l.PtInPolygonOld(1.5, 1.5, 0.001))
@@ -75,10 +72,7 @@ Public Class GeomTests
         Dim square As Point2D() = {New Point2D(0, 0), New Point2D(0, 1), New Point2D(1, 1), New Point2D(1, 0)}
         Assert.Equal(1.0, System.Math.Abs(Point2Ds.GetSignedArea(square)), 9)
         Assert.Equal(-Point2Ds.GetSignedArea(square), Point2Ds.GetSignedArea(square.Reverse().ToArray()), 9)
-        Dim l As New Polygon2D()
-        For Each p In {New Point2D(0, 0), New Point2D(2, 0), New Point2D(2, 1), New Point2D(1, 1), New Point2D(1, 2), New Point2D(0, 2)}
-            l.AddPoint(p.X, p.Y)
-        Next
+        Dim l As Polygon2D = Polygon(0, 0, 2, 0, 2, 1, 1, 1, 1, 2, 0, 2)
         Assert.False(l.IsConvex())
         Assert.Equal(3.0, System.Math.Abs(l.GetSignedArea()), 9)
     End Sub

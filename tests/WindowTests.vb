@@ -77,16 +77,11 @@ Public Class WindowTests
 
     ''' <summary>Types into the next LoginWindow and presses the named button.</summary>
     Private Shared Function AnswerLogin(ByVal user As String, ByVal password As String, ByVal button As String) As Timer
-        Dim t As New Timer() With {.Interval = 200}
-        AddHandler t.Tick, Sub()
-                               For Each w As LoginWindow In Application.OpenForms.OfType(Of LoginWindow)().ToArray()
-                                   w.Controls.Find("txtUserName", True)(0).Text = user
-                                   w.Controls.Find("txtPwd", True)(0).Text = password
-                                   DirectCast(w.Controls.Find(button, True)(0), Button).PerformClick()
-                               Next
-                           End Sub
-        t.Start()
-        Return t
+        Return WhenOpen("LoginWindow", Sub(w)
+                                           w.Controls.Find("txtUserName", True)(0).Text = user
+                                           w.Controls.Find("txtPwd", True)(0).Text = password
+                                           DirectCast(w.Controls.Find(button, True)(0), Button).PerformClick()
+                                       End Sub)
     End Function
 
     <Fact>
