@@ -25,9 +25,13 @@ Public Class ExportTests
                                   "IT60X0542811101000000123456", "Banca di Prova", "<AliquotaIVA>22.00</AliquotaIVA>", "161.00"}
                 Assert.Contains(expected, text)
             Next
+            Assert.Equal("00001", doc.SelectSingleNode("//ProgressivoInvio").InnerText)
 
             form.btnExport.PerformClick()
-            Assert.True(File.Exists(System.IO.Path.Combine(folder, "IT01234567897_00002.xml")))
+            Dim second As String = System.IO.Path.Combine(folder, "IT01234567897_00002.xml")
+            Assert.True(File.Exists(second))
+            doc.Load(second)
+            Assert.Equal("00002", doc.SelectSingleNode("//ProgressivoInvio").InnerText)
         End Using
     End Sub
 

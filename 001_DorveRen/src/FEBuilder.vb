@@ -330,7 +330,7 @@ Public Class FEBuilder
         ' IdFiscaleIVA.IdCodice.
         CreateElement(transmitter, "IdCodice", _datiTrasmitter.DatiAnagrafici.CodiceFiscale)
 
-        CreateElement(transmissionData, "ProgressivoInvio", "1")
+        CreateElement(transmissionData, "ProgressivoInvio", _numProgressivo)
         CreateElement(transmissionData, "FormatoTrasmissione", SDI_FORMAT)
         ' CodiceDestinatario is written upper-cased, so it must not be Nothing.
         CreateElement(transmissionData, "CodiceDestinatario", _codiceDestinatario.ToUpper)
