@@ -8,6 +8,7 @@ Public Class FormatterTests
         f.WriteDocumentHeader()
         f.WriteParagraph("Rapporto trimestrale", styles.BigStyle)
         f.WriteParagraph("Vendite per zona e per mese.")
+        f.WriteText("Fonte: C:\Vendite\caffè perché.dbf", True)
         Dim columns As New ColumnPackager()
         Dim zona As ColumnNode = columns.AddNode("zona", "Zona", 30)
         Dim mesi As ColumnNode = columns.AddNode("mesi", "Mesi", 40)
@@ -20,7 +21,7 @@ Public Class FormatterTests
         f.ColumnPackager = columns
         f.WriteTableStart()
         f.WriteTableHeader()
-        For Each row As String() In {New String() {"Nord", "120", "130"}, New String() {"Sud", "90", "a<b"}}
+        For Each row As String() In {New String() {"Nord", "120", "130"}, New String() {"Sud (città)", "90", "a<b"}}
             f.WriteTableRowStart()
             f.WriteTableRowItem(zona, False, row(0), TextCoding.Standard)
             f.WriteTableRowItem(gen, False, row(1), TextCoding.Standard)
@@ -56,6 +57,7 @@ Public Class FormatterTests
         Assert.Contains("<TH COLSPAN=""2"" ROWSPAN=""1""><DIV ALIGN=""center"">Mesi</DIV></TH>", html)
         Assert.Contains("<TH COLSPAN=""1"" ROWSPAN=""2""><DIV ALIGN=""center"">Zona</DIV></TH>", html)
         Assert.Contains("<TD>a&lt;b</TD>", html)
+        Assert.Contains("Fonte: C:\Vendite\caff&egrave; perch&eacute;.dbf<BR/>", html)
         Assert.Contains("Nord</TD>", html)
     End Sub
 
@@ -78,7 +80,7 @@ Public Class FormatterTests
         Dim bytes As Byte() = System.IO.File.ReadAllBytes(file)
         Assert.Equal(9, BitConverter.ToUInt16(bytes, 0))
         Dim text As String = Encoding.GetEncoding(28591).GetString(bytes)
-        For Each expected In {"Rapporto trimestrale", "Zona", "Mesi", "Gennaio", "Febbraio", "Sud", "90"}
+        For Each expected In {"Rapporto trimestrale", "Zona", "Mesi", "Gennaio", "Febbraio", "Sud (città)", "90", "Fonte: C:\Vendite\caffè perché.dbf"}
             Assert.Contains(expected, text)
         Next
     End Sub

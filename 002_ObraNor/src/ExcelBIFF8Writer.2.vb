@@ -172,6 +172,7 @@ Partial Public Class ExcelBIFF8Writer
         cs = New ExcelCellStyle
         cs.Font = fnt
         cs.FontIndex = fontIndex
+        cs.Format.FormatString = format
 
         '*** Paragraph alignment
         Select Case alignment
@@ -221,7 +222,7 @@ Partial Public Class ExcelBIFF8Writer
         Dim col As Integer = color.ToArgb()
         If _colorMap.Contains(col) Then
 
-            Return DirectCast(_colorMap(col), enumColors)
+            Return CType((CInt(_colorMap(col)) + 7), enumColors)
         End If
 
         ' The first key seeds the minimum. On ties the key met first wins, and Hashtable

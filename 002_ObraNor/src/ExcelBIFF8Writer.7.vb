@@ -97,12 +97,9 @@ Partial Public Class ExcelBIFF8Writer
             End Get
             Set(ByVal Value As Short)
                 field_2_Attributes = Value
-                ' Setting Attributes overwrites Bold_Weight: 700 when bit 0 is set, 0 otherwise.
-                ' Set Bold_Weight afterwards to keep a custom weight.
+                ' Bit 0 set makes Bold_Weight 700; otherwise the weight already set is kept.
                 If (Value And 1) <> 0 Then
                     field_4_bold_weight = 700
-                Else
-                    field_4_bold_weight = 0
                 End If
             End Set
         End Property

@@ -72,21 +72,13 @@ Public Class ExcelFormatter
 #Region "Local definitions"
 
     ''' <summary>
-    ''' Returns "" for Nothing. The backslash must be doubled first. If it came later, it would
-    ''' also double the backslash of every "\'xx" sequence added below.
+    ''' Returns "" for Nothing, otherwise the text as given: a cell holds plain text, as
+    ''' WriteParagraph writes it.
     ''' </summary>
     Protected Overrides Function GetCleanedText(ByVal text As String, ByVal codification As TextCoding) As String
         If (text Is Nothing) Then
             Return ""
         Else
-            text = text.Replace("\", "\\")
-            text = text.Replace("à", "\'e0")
-            text = text.Replace("è", "\'e8")
-            text = text.Replace("é", "\'e9")
-            text = text.Replace("ì", "\'ec")
-            text = text.Replace("ò", "\'f2")
-            text = text.Replace("ù", "\'f9")
-            text = text.Replace("°", "\'b0")
             Return text
         End If
     End Function

@@ -73,7 +73,7 @@ Public MustInherit Class XSLTFormatterBase
 		text = text.Replace("°", "&deg;")
 		text = text.Replace("à", "&agrave;")
 		text = text.Replace("è", "&egrave;")
-		text = text.Replace("é", "&eacut;")
+		text = text.Replace("é", "&eacute;")
 		text = text.Replace("È", "&Egrave;")
 		text = text.Replace("ì", "&igrave;")
 		text = text.Replace("ò", "&ograve;")
