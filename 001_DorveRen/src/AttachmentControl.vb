@@ -14,7 +14,7 @@ Partial Public Class AttachmentControl
     Private Const MAX_FILE_LENGTH As Integer = 500000           '500 KB
     Private Const MAX_FILES_LENGTH As Integer = 2000000         '2.0 MB
     Private _items As List(Of FilterItem)
-    Private _files() As String
+    Private _files() As String = New String() {}
 #Region " Class filter item "
     Private Class FilterItem
         Public ReadOnly Ext As String
@@ -75,7 +75,7 @@ Partial Public Class AttachmentControl
     Public ReadOnly Property Allegati() As Allegati()
         Get
             ' Files are read from disk on every call, so each access re-reads every file. Returns
-            ' Nothing, not an empty array, while no paths have ever been set.
+            ' an empty array while no paths have been set.
             If _files IsNot Nothing Then
                 Dim result(_files.Length - 1) As Allegati
                 Dim utf As New System.Text.UTF8Encoding()
@@ -363,8 +363,8 @@ Partial Public Class AttachmentControl
             Dim totalLength As Long
             Dim index As Integer
             For index = 0 To files.Length - 1
-                fi = New FileInfo(_files(index))
-                totalLength += fi.Length
+                fi = New FileInfo(files(index))
+                If fi.Exists Then totalLength += fi.Length
             Next
             ' Summed as Long, then converted to Integer.
             Return CInt(totalLength)
@@ -395,8 +395,8 @@ Partial Public Class AttachmentControl
     End Sub
 
     ''' <summary>
-    ''' Dropped files go through only the duplicate and type checks, not the count and size limits
-    ''' in CanAdd.
+    ''' Dropped files go through the duplicate and type checks and the count and size limits in
+    ''' CanAdd.
     ''' </summary>
     Private Sub AddTaskFromDrop(ByVal e As System.Windows.Forms.DragEventArgs)
         Dim drops() As String = GetDroppingPaths(e)
@@ -409,9 +409,11 @@ Partial Public Class AttachmentControl
             Dim currentFile As String
             Dim p As String
             Dim cont As Boolean
+            Dim text As String
             For Each p In drops
                 alreadyImported = False
                 cont = True
+                text = Nothing
                 ' _files already holds paths appended earlier in this drop, so a path dropped
                 ' twice is counted as a duplicate the second time.
                 For Each currentFile In _files
@@ -426,6 +428,10 @@ Partial Public Class AttachmentControl
                     ' Duplicates also count as unknowns so that a message is shown. The duplicate
                     ' message takes precedence over the type messages.
                     totalUnknowns += 1
+                ElseIf IsValidFile(p) AndAlso Not CanAdd(p, text) Then
+                    cont = False
+                    If text Is Nothing Then text = "Non si possono aggiungere altri file"
+                    MsgBox(text, MsgBoxStyle.Critical, "Attenzione")
                 ElseIf IsValidFile(p) Then
                     tot += 1
 
@@ -473,16 +479,16 @@ Partial Public Class AttachmentControl
     End Function
 
     ''' <summary>
-    ''' Reads the Unicode file-name format and skips any non-string entries. It returns an empty
+    ''' Reads the file-drop format and skips any non-string entries. It returns an empty
     ''' array, never Nothing.
     ''' </summary>
     Private Function GetDroppingPaths(ByVal drgevent As System.Windows.Forms.DragEventArgs) As String()
         Dim result() As String = New String() {}
         If drgevent IsNot Nothing Then
             With drgevent
-                If .Data IsNot Nothing AndAlso .Data.GetDataPresent("FileNameW") Then
+                If .Data IsNot Nothing AndAlso .Data.GetDataPresent(DataFormats.FileDrop) Then
                     Dim path As String
-                    Dim blob As Array = .Data.GetData("FileNameW")
+                    Dim blob As Array = .Data.GetData(DataFormats.FileDrop)
                     If blob IsNot Nothing AndAlso blob.Length > 0 Then
                         For Each item As Object In blob
                             If item IsNot Nothing AndAlso TypeOf item Is String Then
