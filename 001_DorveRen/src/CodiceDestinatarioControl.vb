@@ -236,11 +236,11 @@ Public Class CodiceDestinatarioControl
             End If
         Next
 
-        ' A value that matches no candidate is cleared, so the field turns red after
-        ' CheckControls.
+        ' A value that matches no candidate is kept as plain text, and CheckControls then
+        ' checks its length.
         If (Not AnySelected) Then
             cmbCodDest.SelectedIndex = -1
-            cmbCodDest.Text = ""
+            cmbCodDest.Text = value
         End If
 
         cmbCodDest.ResumeLayout(True)
