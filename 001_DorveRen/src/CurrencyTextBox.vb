@@ -13,6 +13,7 @@ Public Class CurrencyTextBox
         ' Leaving the box parses the text and rewrites it in the standard currency format, so the
         ' box always shows the formatted amount.
         Me.Text = VerifyNumeric(Me.Text)
+        MyBase.OnLeave(e)
     End Sub
 
 
