@@ -949,7 +949,7 @@ Public Class DatabaseManager
         If table IsNot Nothing Then
             For Each product In table.Rows
                 tmpCodCli = product("CODCLI")
-                tmpCodUni = product("FPA_CU")
+                tmpCodUni = product("FPA_CU").ToString()
 
                 If tmpCodCli = codCli Then
                     If usesCodUnivoco = False OrElse codUnivoco = tmpCodUni Then
@@ -1026,6 +1026,7 @@ Public Class DatabaseManager
                     End If
                 Next
 
+                percentuale = 0 : descIVA = "" : tipoIVA = 0
                 GetCodIva(key, percentuale, descIVA, tipoIVA)
                 imposta = imponibile * percentuale / 100
 
@@ -1365,7 +1366,7 @@ Public Class DatabaseManager
         Dim s As String = "", fatRow As DataRow, infoFat As InvoiceInfo = Nothing, fatRows() As DataRow, row2 As DataRow
 
         row2 = GetInvoice(codAtt, tipoDoc, id)
-        GetInvoiceInfo(codAtt, tipoDoc, id, row2, infoFat)
+        If GetInvoiceInfo(codAtt, tipoDoc, id, row2, infoFat) = False Then infoFat = Nothing
 
         If row2 IsNot Nothing AndAlso infoFat IsNot Nothing Then
             ' The header uses four equal quarters. With 150 chars, 146 is shared as 36.5 each, so
