@@ -243,6 +243,7 @@ Partial Class PagamentoControl
         Me.Controls.Add(Me.txtIstitutoFinanziario)
         Me.Controls.Add(Me.lblImporto)
         Me.Controls.Add(Me.txtImportoPagamento)
+        Me.Controls.Add(Me.lblModalitaPagamento)
         Me.Controls.Add(Me.cmbModalitaPagamento)
         Me.Controls.Add(Me.lblIBAN)
         Me.Controls.Add(Me.txtIBAN)
