@@ -34,7 +34,7 @@ Public Class PagamentoControl
         End Get
         Set(ByVal value As Double)
             _importoTotaleIVA = value
-            ' Refreshes the checks so split or deferred payments subtract the new VAT amount.
+            ' Refreshes the checks so split payments subtract the new VAT amount.
             CheckControls()
         End Set
     End Property
@@ -117,12 +117,12 @@ Public Class PagamentoControl
             SplitCode = "I" ' immediata
         End If
         Select Case SplitCode
-            Case "S", "D" ' scissione pagamenti o differita
-                ' Split and deferred VAT take the VAT amount off the total. For example, total
-                ' 122.00, rounding 0.00 and VAT 22.00 give 100.00 for "S" or "D", and 122.00 for
-                ' "I" or "N".
+            Case "S" ' scissione pagamenti
+                ' Split payment takes the VAT amount off the total. For example, total
+                ' 122.00, rounding 0.00 and VAT 22.00 give 100.00 for "S", and 122.00 for
+                ' "D", "I" or "N".
                 importoPagamento = ImportoTot + Arrotondamento - _importoTotaleIVA
-            Case Else ' immeadiata o non specificato
+            Case Else ' immeadiata, differita o non specificato
                 importoPagamento = ImportoTot + Arrotondamento
         End Select
         txtImportoPagamento.Text = FEBuilder.CurrencyToString(importoPagamento)
