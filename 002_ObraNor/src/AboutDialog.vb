@@ -82,6 +82,8 @@ Public Class AboutDialog
         RemoveHandler Me.Click, AddressOf Clicked
         If _timer IsNot Nothing Then
             RemoveHandler _timer.Tick, AddressOf TimerTicked
+            _timer.Stop()
+            _timer.Dispose()
         End If
     End Sub
     Private Sub Clicked(ByVal sender As Object, ByVal e As EventArgs)
