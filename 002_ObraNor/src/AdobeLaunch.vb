@@ -36,7 +36,10 @@ Public Class AdobeLaunch
                 Shell("""" & readerPath & """ /t """ & file & _
                   """ printername drivername portname", _
                   AppWinStyle.MinimizedFocus)
+            Case Else
+                Return False
         End Select
+        Return True
     End Function
 
     ''' <summary>
