@@ -84,7 +84,9 @@ Inherits XSLTFormatterBase
                 Case TextCoding.Standard
                     ' Backslashes are escaped first, so the backslashes inserted for "&" and by
                     ' GetCleanedTextPure are not doubled.
-                    text = text.Replace("\", "{\\}")
+                    text = text.Replace("\", "\\")
+                    text = text.Replace("{", "\{")
+                    text = text.Replace("}", "\}")
                     'codice carattere esadecimale "a": a eccezione dei caratteri speciali minori 32 e dei caratteri > 128
                     'tutti quelli che possono dare eccezione con un hardcoding
                     text = text.Replace("&", "{\'26}")
@@ -1022,7 +1024,7 @@ Inherits XSLTFormatterBase
                 If isRowHeader Then
                     cellBgColor = Me.TableStyle.HeaderBackcolor
                 Else
-                    If Me.TableStyle.CellBackcolors.Length > 0 Then
+                    If Me.TableStyle.CellBackcolors IsNot Nothing Then
                         If Not (Me.TableStyle.CellBackcolors Is Nothing) AndAlso
                           (Me.TableStyle.CellBackcolors.Length > 0) Then
                             ' WriteTableHeaderEnd resets the counter to 0, so the first data row
@@ -1159,7 +1161,6 @@ Inherits XSLTFormatterBase
         filePath = filePath.Replace("\", "\\\\")
         Dim code As String
         code = "{\field{\*\fldinst { INCLUDETEXT """ & filePath & """ }}{\fldrslt }}"
-        Writer.WriteLine(code)
         Writer.WriteLine(code)
     End Sub
 
@@ -1553,41 +1554,49 @@ Inherits XSLTFormatterBase
         End If
 
         Dim sourceBitmap As New Bitmap(imgFile)
+        Dim tempUnscaledEMF As String = Nothing
+        Dim tempUnscaledWMF As String = Nothing
+        Try
+            'Conversione bitmap->emf.
+            Dim ptrInitialContext As IntPtr = CreateCompatibleDC(IntPtr.Zero)
+            tempUnscaledEMF = Path.GetTempFreeFilePath("temp.emf")
+            Dim emfMetaFile As New System.Drawing.Imaging.Metafile _
+                (
+                tempUnscaledEMF,
+                ptrInitialContext,
+                System.Drawing.Imaging.EmfType.EmfOnly
+                )
+            Dim context As Graphics
+            context = Graphics.FromImage(emfMetaFile)
+            context.DrawImage(sourceBitmap, 0, 0)
+            context.Dispose()
+            emfMetaFile.Dispose()
+            DeleteDC(ptrInitialContext)
 
-        'Conversione bitmap->emf.
-        Dim ptrInitialContext As IntPtr = CreateCompatibleDC(IntPtr.Zero)
-        Dim tempUnscaledEMF As String = Path.GetTempFreeFilePath("temp.emf")
-        Dim emfMetaFile As New System.Drawing.Imaging.Metafile _
-            (
-            tempUnscaledEMF,
-            ptrInitialContext,
-            System.Drawing.Imaging.EmfType.EmfOnly
-            )
-        Dim context As Graphics
-        context = Graphics.FromImage(emfMetaFile)
-        context.DrawImage(sourceBitmap, 0, 0)
-        context.Dispose()
-        emfMetaFile.Dispose()
-        DeleteDC(ptrInitialContext)
+            'Dalla EMF creata acquisendo i dati EMF tramite la creazione del context, ricavo la versione WMF. Il comando 
+            'funziona perchè le due strutture sono molto simili e, soprattuto, perchè nell'EMF i dati sono comunque 
+            'restituiti in WMF.
+            tempUnscaledWMF = Path.GetTempFreeFilePath("temp.wmf")
+            ' Both the missing-file and the failed-conversion cases throw before anything is written
+            ' to the document.
+            If Not MetaFileUtilities.ConvertFromEMFToWMF(tempUnscaledWMF, tempUnscaledEMF) Then
+                Throw New Exception("Non si è riusciti a convertire il file WMF a partire dal EMF.")
+            End If
 
-        'Dalla EMF creata acquisendo i dati EMF tramite la creazione del context, ricavo la versione WMF. Il comando 
-        'funziona perchè le due strutture sono molto simili e, soprattuto, perchè nell'EMF i dati sono comunque 
-        'restituiti in WMF.
-        Dim tempUnscaledWMF As String = Path.GetTempFreeFilePath("temp.wmf")
-        ' Both the missing-file and the failed-conversion cases throw before anything is written
-        ' to the document.
-        If Not MetaFileUtilities.ConvertFromEMFToWMF(tempUnscaledWMF, tempUnscaledEMF) Then
-            Throw New Exception("Non si è riusciti a convertire il file WMF a partire dal EMF.")
-        End If
+            'Codice di incapsulamento.
+            WriteMetaFile(tempUnscaledEMF, dpi, style, tempUnscaledWMF)
 
-        'Codice di incapsulamento.
-        WriteMetaFile(tempUnscaledEMF, dpi, style, tempUnscaledWMF)
+        Finally
+            'Pulizia dei file temporanei
+            If tempUnscaledEMF IsNot Nothing AndAlso Path.IsFile(tempUnscaledEMF) Then
+                Path.KillFile(tempUnscaledEMF)
+            End If
+            If tempUnscaledWMF IsNot Nothing AndAlso Path.IsFile(tempUnscaledWMF) Then
+                Path.KillFile(tempUnscaledWMF)
+            End If
 
-        'Pulizia dei file temporanei
-        Path.KillFile(tempUnscaledEMF)
-        Path.KillFile(tempUnscaledWMF)
-
-        sourceBitmap.Dispose()
+            sourceBitmap.Dispose()
+        End Try
     End Sub
 
     Private Shared Sub TransferHex _
@@ -1613,7 +1622,7 @@ Inherits XSLTFormatterBase
 
         Dim binReader As New BinaryReader _
             (
-            New FileStream(inFileName, FileMode.Open)
+            New FileStream(inFileName, FileMode.Open, FileAccess.Read)
             )
         Dim bytes() As Byte
         bytes = binReader.ReadBytes(CInt(binReader.BaseStream.Length))
