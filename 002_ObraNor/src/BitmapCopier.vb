@@ -81,6 +81,8 @@ Friend Class BitmapCopier
             image = image.FromHbitmap(bmp)
 
             DeleteObject(bmp)
+        Else
+            DeleteDC(hImageDC)
         End If
 
         Return image
