@@ -109,6 +109,7 @@ Public Class BoundingBox1D
         Return modified
     End Function
     Public Function Update(boundingBox As BoundingBox1D) As Boolean
+        If boundingBox.IsEmpty Then Return False
         ' Or evaluates both calls, so both bounds of the other box are always applied.
         Return Update(boundingBox._min) Or Update(boundingBox._max)
     End Function
