@@ -188,6 +188,7 @@ Public Class BoundingBox2D
     ' Result:
     '           Returns True if bounding box was changed.
     Public Overloads Function Update(ByVal boundingBox As BoundingBox2D) As Boolean
+        If boundingBox.IsEmpty Then Return False
         ' Or evaluates both sides, so both corners are always applied.
         Return Me.Update(boundingBox.Min.X, boundingBox.Min.Y) Or Me.Update(boundingBox.Max.X, boundingBox.Max.Y)
     End Function
@@ -211,6 +212,7 @@ Public Class BoundingBox2D
     Public Overloads Shared Function Intersect(ByVal a As Point2D, ByVal b As BoundingBox2D) As Boolean
         ' The point is widened by 1e-9 on each side into a tiny box, so it can go through the
         ' same box-against-box test.
+        If b.IsEmpty Then Return False
         Return Geom.ProxyTest(a.X - 0.000000001, a.Y - 0.000000001, _
                                     a.X + 0.000000001, a.Y + 0.000000001, _
                                     b.Min.X, b.Min.Y, b.Max.X, b.Max.Y)
@@ -221,6 +223,7 @@ Public Class BoundingBox2D
     ' Result:
     '           Returns True if objects intersect.
     Public Overloads Shared Function Intersect(ByVal a As BoundingBox2D, ByVal b As BoundingBox2D) As Boolean
+        If a.IsEmpty OrElse b.IsEmpty Then Return False
         Return Geom.ProxyTest(a.Min.X, a.Min.Y, a.Max.X, a.Max.Y, _
                                       b.Min.X, b.Min.Y, b.Max.X, b.Max.Y)
     End Function
@@ -238,6 +241,7 @@ Public Class BoundingBox2D
     ' Result:
     '           Returns True if objects intersect.
     Public Overloads Function Intersect(ByVal obj As BoundingBox2D) As Boolean
+        If Me.IsEmpty OrElse obj.IsEmpty Then Return False
         With obj
             Return Geom.ProxyTest(Me.Min.X, Me.Min.Y, Me.Max.X, Me.Max.Y, _
                                           .Min.X, .Min.Y, .Max.X, .Max.Y)
