@@ -198,6 +198,7 @@ Public Class BoundingBox3D
     ' Result:
     '           Returns True if bounding box was changed.
     Public Overloads Function Update(ByVal boundingBox As BoundingBox3D) As Boolean
+        If boundingBox.IsEmpty Then Return False
         ' Or evaluates both sides, so both corners are always applied.
         Return Me.Update(boundingBox.Min) Or Me.Update(boundingBox.Max)
     End Function
@@ -221,6 +222,7 @@ Public Class BoundingBox3D
     Public Overloads Shared Function Intersect(ByVal a As Point3D, ByVal b As BoundingBox3D) As Boolean
         ' The point is widened by 1e-9 on each side into a tiny box, so it can go through the
         ' same box-against-box test.
+        If b.IsEmpty Then Return False
         Return Geom.ProxyTest(a.X - 0.000000001, a.Y - 0.000000001, a.Z - 0.000000001, _
                                          a.X + 0.000000001, a.Y + 0.000000001, a.Z + 0.000000001, _
                                          b.Min.X, b.Min.Y, b.Min.Z, b.Max.X, b.Max.Y, b.Max.Z)
@@ -231,6 +233,7 @@ Public Class BoundingBox3D
     ' Result:
     '           Returns True if objects intersect.
     Public Overloads Shared Function Intersect(ByVal a As BoundingBox3D, ByVal b As BoundingBox3D) As Boolean
+        If a.IsEmpty OrElse b.IsEmpty Then Return False
         Return Geom.ProxyTest(a.Min.X, a.Min.Y, a.Min.Z, _
                                         a.Max.X, a.Max.Y, a.Max.Z, _
                                         b.Min.X, b.Min.Y, b.Min.Z, _
@@ -251,6 +254,7 @@ Public Class BoundingBox3D
     ' Result:
     '           Returns True if objects intersect.
     Public Overloads Function Intersect(ByVal obj As BoundingBox3D) As Boolean
+        If Me.IsEmpty OrElse obj.IsEmpty Then Return False
         With obj
             Return Geom.ProxyTest(Me.Min.X, Me.Min.Y, Me.Min.Z, _
                                             Me.Max.X, Me.Max.Y, Me.Max.Z, _
