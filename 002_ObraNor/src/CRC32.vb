@@ -93,11 +93,12 @@ Public Class CRC32
         Dim srcBytes() As Byte
         Try
             Dim reader As System.IO.BinaryReader
-            Dim stream As New System.IO.FileStream(fileName, IO.FileMode.Open, IO.FileAccess.Read)
-            reader = New System.IO.BinaryReader(stream)
-            srcBytes = reader.ReadBytes(CInt(stream.Length))
-            reader.Close()
-            stream.Close()
+            Using stream As New System.IO.FileStream(fileName, IO.FileMode.Open, IO.FileAccess.Read)
+                reader = New System.IO.BinaryReader(stream)
+                srcBytes = reader.ReadBytes(CInt(stream.Length))
+                reader.Close()
+                stream.Close()
+            End Using
             crcHex = ComputeHex(srcBytes)
             Return True
 
