@@ -279,7 +279,8 @@ Public Class ColumnNode
     End Sub
 
     Public Sub RemoveChild(ByVal child As ColumnNode)
-        RemoveChild(Packager.IndexOf(child))
+        Dim pos As Integer = Array.IndexOf(_children, Packager.IndexOf(child))
+        If pos >= 0 Then RemoveChild(pos)
     End Sub
 
     ''' <summary>
@@ -424,9 +425,9 @@ Public Class ColumnNode
             If _parent < 0 Then
                 Return Nothing
             ElseIf level = 1 Then
-                Return Parent
+                Return Me.Parent
             Else
-                Return Parent.Parent(level - 1)
+                Return Me.Parent.Parent(level - 1)
             End If
         End Get
     End Property
