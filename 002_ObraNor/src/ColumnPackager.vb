@@ -144,9 +144,8 @@ Public Class ColumnPackager
                                   ByVal formatting As String, _
                                   ByVal description As String, _
                                   ByVal cellStyle As TextStyle, Byval headerStyle as TextStyle) As ColumnNode
-        Dim de As String = ""
         Return AddNode(field, header, width, True, ColumnNode.ContentType.Number, formatting, _
-                       CInt(width), de, cellStyle, headerStyle)
+                       CInt(width), description, cellStyle, headerStyle)
     End Function
 
     ''' <summary>
