@@ -367,8 +367,8 @@ Public Class Dialog
          _caption = caption
          _startPath = startPath
          _validator = validator
-         ' CoUninitialize is called below only when this call returned S_OK.
-         coInit = (CoInitialize(Nothing) = S_OK) 'true or false
+         ' CoUninitialize is called below only when this call succeeded (S_OK or S_FALSE).
+         coInit = (CoInitialize(Nothing) >= S_OK) 'true or false
          ret = SHBrowseForFolder(bf)
          ' Zero means the dialog was cancelled: Browse stays False and path is left unchanged.
          ' Otherwise the returned item-ID list is read and then freed with CoTaskMemFree.
