@@ -294,7 +294,7 @@ Partial Public Class ExcelBIFF8Writer
         AddColorEntry(enumColors.cLightTurquoise, Color.FromArgb(&HCCFFFF))
         AddColorEntry(enumColors.cLightGreen, Color.LightGreen)
         AddColorEntry(enumColors.cLightYellow, Color.LightYellow)
-        AddColorEntry(enumColors.cPaleBlue, Color.PaleGreen)
+        AddColorEntry(enumColors.cPaleBlue, Color.FromArgb(&H99CCFF))
         AddColorEntry(enumColors.cRose, Color.RosyBrown)
         AddColorEntry(enumColors.cLavender, Color.Lavender)
         AddColorEntry(enumColors.cTan, Color.Tan)
