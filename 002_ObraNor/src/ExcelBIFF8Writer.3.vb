@@ -31,6 +31,12 @@ Partial Public Class ExcelBIFF8Writer
             Dim cf As StructuredStorage.CompoundFile
             Dim cs As StructuredStorage.CFStream
 
+            ' Set one Active sheet
+            If (_sheets.Count > 0) Then
+                ' Only the first call to SetActiveSheet has any effect. This must run before
+                ' recWindow1 is serialized so the active tab index goes into that record.
+                SetActiveSheet(_sheets(0))
+            End If
             ' Go through each of the Work-Sheets and create the
             ' Disk Buffers
             For Each sheet In _sheets
@@ -44,12 +50,6 @@ Partial Public Class ExcelBIFF8Writer
                 sheet.CreateSheetBuffer()
             Next sheet
 
-            ' Set one Active sheet
-            If (_sheets.Count > 0) Then
-                ' Only the first call to SetActiveSheet has any effect. This must run before
-                ' recWindow1 is serialized so the active tab index goes into that record.
-                SetActiveSheet(_sheets(0))
-            End If
             ' Create the Workbook Stream
             workbookStream = New MemoryStream()
             hdrBinary = New BinaryWriter(workbookStream)
@@ -523,6 +523,8 @@ Partial Public Class ExcelBIFF8Writer
             Dim bof As BOF
 
             Try
+                ms.SetLength(0)
+                ms.Position = 0
                 bof = New BOF()
                 bof.DataType = BOF.eBOFTypes.bofWorkSheet
 
@@ -625,8 +627,9 @@ Partial Public Class ExcelBIFF8Writer
 
             Catch ex As Exception
                 ' On any exception the buffer and size keep their earlier values (Nothing and 0 on
-                ' the first call), and Save carries on.
+                ' the first call), and the exception is passed on to Save.
                 MsgBox("An Unexpected Error has occured in " & vbCrLf & vbCrLf & "{Excel8}.{WorkSheet}.{CreateSheetBuffer}" & vbCrLf & vbCrLf & "Error :- " & Err.Number & vbCrLf & Err.Description & vbCrLf & vbCrLf & "An Error Report has been Logged.", MsgBoxStyle.Critical, "Error")
+                Throw
             End Try
         End Sub
 
@@ -642,6 +645,7 @@ Partial Public Class ExcelBIFF8Writer
             Dim curCell As ExcelCell
             Dim rowColOffsets() As Short = Nothing
             Dim lngStartPos As Integer
+            Dim lngPrevPos As Integer
             Dim recBL As ExcelDBCell
 
             If (mTotalRowBlocks = 0) Then Exit Sub
@@ -697,6 +701,7 @@ Partial Public Class ExcelBIFF8Writer
                         Next cellIndex
 
                         bw.Write(curRow.WriteRecord())
+                        If (index = 0) Then lngPrevPos = CInt(bw.BaseStream.Position)
                         index = index + 1
                     End If
                 Next i
@@ -712,6 +717,8 @@ Partial Public Class ExcelBIFF8Writer
 
                         curRow = marrRowBlocks(i, j)
                         If (curRow IsNot Nothing) Then
+                            rowColOffsets(index) = CShort(bw.BaseStream.Position - lngPrevPos)
+                            lngPrevPos = CInt(bw.BaseStream.Position)
                             ' Check Cells for Offsets
                             For cellIndex As Short = curRow.FirstUsedCol To curRow.LastUsedCol
 
