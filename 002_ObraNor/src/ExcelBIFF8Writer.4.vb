@@ -253,7 +253,7 @@ Partial Public Class ExcelBIFF8Writer
             Return CType(m_setup.StartPage, Boolean)
          End Get
          Set(ByVal Value As Boolean)
-            m_setup.StartPage = CType(Value, Short)
+            m_setup.StartPage = CType(If(Value, 1, 0), Short)
             If Value Then
                m_setupOptions = m_setupOptions Or &H80
             Else
@@ -1120,7 +1120,7 @@ Partial Public Class ExcelBIFF8Writer
 			 OrElse a.m_esc <> b.Escapement _
 			 OrElse a.m_family <> b.Family _
 			 OrElse a.m_size <> b.Size _
-			 OrElse a.m_underline <> b.m_underline Then Return False
+			 OrElse a.m_struckout <> b.Struckout Then Return False
 			Return True
 		End Function
    End Class
