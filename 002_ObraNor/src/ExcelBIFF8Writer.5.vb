@@ -131,7 +131,7 @@ Partial Public Class ExcelBIFF8Writer
                 ' A visible line with no colour chosen (0) gets cSystemBorder. This only happens
                 ' when the colour is still 0.
                 If m_L_LineStyle <> enumLineStyle.xfbtNone AndAlso m_L_Colour = 0 Then
-                    m_L_Colour = enumColors.cSystemBorder
+                    LeftLineColour = enumColors.cSystemBorder
                 End If
                 m_styleUpdated = True
             End Set
@@ -158,7 +158,7 @@ Partial Public Class ExcelBIFF8Writer
                 ' A visible line with no colour chosen (0) gets cSystemBorder. This only happens
                 ' when the colour is still 0.
                 If m_R_LineStyle <> enumLineStyle.xfbtNone AndAlso m_R_Colour = 0 Then
-                    m_R_Colour = enumColors.cSystemBorder
+                    RightLineColour = enumColors.cSystemBorder
                 End If
                 m_styleUpdated = True
             End Set
@@ -184,7 +184,7 @@ Partial Public Class ExcelBIFF8Writer
                 ' A visible line with no colour chosen (0) gets cSystemBorder. This only happens
                 ' when the colour is still 0.
                 If m_T_LineStyle <> enumLineStyle.xfbtNone AndAlso m_T_Colour = 0 Then
-                    m_T_Colour = enumColors.cSystemBorder
+                    TopLineColour = enumColors.cSystemBorder
                 End If
                 m_styleUpdated = True
             End Set
@@ -210,7 +210,7 @@ Partial Public Class ExcelBIFF8Writer
                 ' A visible line with no colour chosen (0) gets cSystemBorder. This only happens
                 ' when the colour is still 0.
                 If m_B_LineStyle <> enumLineStyle.xfbtNone AndAlso m_B_Colour = 0 Then
-                    m_B_Colour = enumColors.cSystemBorder
+                    BottomLineColour = enumColors.cSystemBorder
                 End If
                 m_styleUpdated = True
             End Set
@@ -298,7 +298,7 @@ Partial Public Class ExcelBIFF8Writer
                 m_xf.DiagLineStyle = CType(value, Byte)
                 ' A visible diagonal with no colour chosen (0) gets cSystemBorder.
                 If m_D_LineStyle <> enumLineStyle.xfbtNone AndAlso m_D_Colour = 0 Then
-                    m_D_Colour = enumColors.cSystemBorder
+                    DiagLineColour = enumColors.cSystemBorder
                 End If
                 m_styleUpdated = True
             End Set
@@ -595,9 +595,9 @@ Partial Public Class ExcelBIFF8Writer
                 End If
             End If
             If m_lastCol = -1 Then
-                m_lastCol = iColumn
+                m_lastCol = CType(iColumn + 1, Short)
             Else
-                If iColumn > m_lastCol Then
+                If iColumn >= m_lastCol Then
                     m_lastCol = CType(iColumn + 1, Short)
                 End If
             End If
@@ -758,15 +758,15 @@ Partial Public Class ExcelBIFF8Writer
         Public ReadOnly Property CellType() As enumCellTypes
             Get
                 If m_value Is Nothing Then Return enumCellTypes.Blank
-                ' Only Integer, Short and Long count as Int. Other numeric types such as Single or
-                ' Decimal fall through to Blank and lose their value.
-                If TypeOf m_value Is Integer OrElse TypeOf m_value Is Short OrElse TypeOf m_value Is Long Then
+                ' Integer, Short, Long and Byte count as Int. Single and Decimal are written as
+                ' Number.
+                If TypeOf m_value Is Integer OrElse TypeOf m_value Is Short OrElse TypeOf m_value Is Long OrElse TypeOf m_value Is Byte Then
                     Return enumCellTypes.Int
                 End If
                 If TypeOf m_value Is String Then
                     Return enumCellTypes.Label
                 End If
-                If TypeOf m_value Is Double Then
+                If TypeOf m_value Is Double OrElse TypeOf m_value Is Single OrElse TypeOf m_value Is Decimal Then
                     Return enumCellTypes.Number
                 End If
                 If TypeOf m_value Is DateTime Then
