@@ -59,7 +59,7 @@ Partial Public Class ExcelBIFF8Writer
 
         Public ReadOnly Property SID() As Integer
             Get
-                Return field_4_sheet_name.Length + 12
+                Return CInt(ID)
             End Get
         End Property
         Public ReadOnly Property RecordSize() As Integer
@@ -279,7 +279,7 @@ Partial Public Class ExcelBIFF8Writer
         End Property
         Public ReadOnly Property RecordSize() As Integer
             Get
-                Return 112
+                Return 116
             End Get
         End Property
     End Class
