@@ -281,8 +281,8 @@ Partial Public Class ExcelBIFF8Writer
             Dim i As Integer
             For i = 0 To field_1_num - 1
                 CopyMemory(data, idx, field_2_structs(i).tIndex)
-                CopyMemory(data, idx, field_2_structs(i).tFirstSheet)
-                CopyMemory(data, idx, field_2_structs(i).tLastSheet)
+                CopyMemory(data, idx + 2, field_2_structs(i).tFirstSheet)
+                CopyMemory(data, idx + 4, field_2_structs(i).tLastSheet)
                 idx += 6
             Next i
 
@@ -824,7 +824,7 @@ Partial Public Class ExcelBIFF8Writer
             Dim idx As Integer
             idx = 0
             CopyMemory(retval, idx, CShort(ID))
-            lenRec = CShort(retval.Length - 3) 'Il -3 significa togli il tipo record (2 byte) e che l'indice parte da 0
+            lenRec = CShort(retval.Length - 4) 'Il -4 significa togli il tipo record (2 byte) e la lunghezza (2 byte)
             idx = 2
             CopyMemory(retval, idx, lenRec)
             idx = 4
@@ -853,8 +853,7 @@ Partial Public Class ExcelBIFF8Writer
                 Return sType
             End Get
             Set(ByVal Value As sStyleType)
-                Dim valZZ As Short = CShort(Value)
-                field_1_xf_index = field_1_xf_index Or valZZ
+                sType = Value
             End Set
         End Property
         Public Property XFIndex() As Short
@@ -862,8 +861,8 @@ Partial Public Class ExcelBIFF8Writer
                 Return field_1_xf_index
             End Get
             Set(ByVal Value As Short)
-                ' XFIndex and StyleType both OR into this field, so a later call can add bits but
-                ' never clear them.
+                ' Each call ORs into this field, so a later call can add bits but never clear
+                ' them.
                 field_1_xf_index = field_1_xf_index Or Value
             End Set
         End Property
@@ -909,26 +908,27 @@ Partial Public Class ExcelBIFF8Writer
             Dim idx As Integer = 0
 
             CopyMemory(retval, idx, ID)
-            ' Length 15. The 19-byte array leaves byte 18 at 0.
+            ' Length 15, so the record fills all 19 bytes.
             retval(2) = 15
-            idx = 4
-            CopyMemory(retval, idx, paneID)
-            idx = 6
+            retval(4) = CByte(paneID)
+            idx = 5
             CopyMemory(retval, idx, field_2_active_row)
-            idx = 8
+            idx = 7
             CopyMemory(retval, idx, field_3_active_col)
-            idx = 10
+            idx = 9
             CopyMemory(retval, idx, index)
-            idx = 12
+            idx = 11
+            CopyMemory(retval, idx, CShort(1))
+            idx = 13
             ' The single range written covers only the active cell, so both the first and the last
             ' row are the active row.
             CopyMemory(retval, idx, field_2_active_row)
-            idx = 14
+            idx = 15
             CopyMemory(retval, idx, field_2_active_row)
-            idx = 16
+            idx = 17
             ' Both the first and the last column are the one-byte active column.
             CopyMemory(retval, idx, activeCol)
-            idx = 17
+            idx = 18
             CopyMemory(retval, idx, activeCol)
             Return retval
         End Function
@@ -1011,14 +1011,14 @@ Partial Public Class ExcelBIFF8Writer
         Public Function Serialize() As Byte()
             Dim data(19) As Byte
 
-            field_7_option_flags = field_7_option_flags Or mRowHidden
+            field_7_option_flags = mRowHidden
             field_7_option_flags = field_7_option_flags Or mRowHeightManuallySet
             field_7_option_flags = field_7_option_flags Or mRowExplicitFormat
 
             'Always put defaultAttr on
             field_8_option_flags = 0
 
-            If (mRowExplicitFormat = CByte(0)) Then field_9_option_flags = mXFIndex
+            If (mRowExplicitFormat <> CByte(0)) Then field_9_option_flags = mXFIndex Else field_9_option_flags = 0
 
             field_9_option_flags = field_9_option_flags Or mSpaceAbove
             field_9_option_flags = field_9_option_flags Or mSpaceBelow
