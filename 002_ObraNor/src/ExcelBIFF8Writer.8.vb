@@ -365,14 +365,15 @@ Partial Public Class ExcelBIFF8Writer
         Public Sub New()
         End Sub
         Public Function Serialize() As Byte()
-            ' 10 bytes: a 4-byte header, then row, first column and style index, for a 6-byte
-            ' body.
-            Dim tRecord(9) As Byte
+            ' 12 bytes: a 4-byte header, then row, first column, style index and last column,
+            ' for an 8-byte body.
+            Dim tRecord(11) As Byte
             CopyMemory(tRecord, 0, ID)
-            tRecord(2) = 6
+            tRecord(2) = 8
             CopyMemory(tRecord, 4, field_1_row)
             CopyMemory(tRecord, 6, field_2_first_col)
             CopyMemory(tRecord, 8, field_3_xf)
+            CopyMemory(tRecord, 10, field_4_last_col)
             Return tRecord
         End Function
         Public Property Row() As Short
@@ -389,6 +390,7 @@ Partial Public Class ExcelBIFF8Writer
             End Get
             Set(ByVal value As Short)
                 field_2_first_col = value
+                field_4_last_col = value
             End Set
         End Property
         Public Property CellStyle() As Short
@@ -490,9 +492,9 @@ Partial Public Class ExcelBIFF8Writer
             pos = 6
             For i = 0 To field_1_total - 1
                 CopyMemory(tRecord, pos, m_mergedCells(i).mcFirstRow)
-                CopyMemory(tRecord, pos, m_mergedCells(i).mcLastRow)
-                CopyMemory(tRecord, pos, m_mergedCells(i).mcFirstCol)
-                CopyMemory(tRecord, pos, m_mergedCells(i).mcLastCol)
+                CopyMemory(tRecord, pos + 2, m_mergedCells(i).mcLastRow)
+                CopyMemory(tRecord, pos + 4, m_mergedCells(i).mcFirstCol)
+                CopyMemory(tRecord, pos + 6, m_mergedCells(i).mcLastCol)
                 pos += 8
             Next
             Return tRecord
@@ -905,9 +907,10 @@ Partial Public Class ExcelBIFF8Writer
         Private Function RotateBit(ByVal value As Short, ByVal bit As Short) As Short
             Dim tmp As Integer
             tmp = CInt(value)
-            ' For characters up to 255 and passwords up to 15 characters, the shifted value stays
-            ' below bit 23, so this single pass moves every overflow bit back into bits 0 to 14.
-            tmp = tmp << bit
+            ' Rotating by bit Mod 15 is the same 15-bit rotation. For characters up to 255 the
+            ' shifted value stays below bit 23, so this single pass moves every overflow bit back
+            ' into bits 0 to 14.
+            tmp = tmp << (bit Mod 15)
             For c As Short = 15 To 30
                 Dim mask1 As Integer
                 mask1 = 1 << c
