@@ -105,14 +105,15 @@ Partial Public Class ExcelBIFF8Writer
         Return btmp
     End Function
     ''' <summary>
-    ''' Two bytes per character, with the high byte always zero. An empty string gives an empty
+    ''' Two bytes per character, low byte first (UTF-16LE). An empty string gives an empty
     ''' array.
     ''' </summary>
     Public Shared Function ConvertToUnicode(ByVal s As String) As Byte()
         Dim val As Int32 = 0
         Dim b(2 * s.Length - 1) As Byte
         For i As Int32 = 0 To s.Length - 1
-            b(val) = CByte(Asc(s.Substring(i, 1)))
+            b(val) = CByte(AscW(s.Substring(i, 1)) And &HFF)
+            b(val + 1) = CByte((AscW(s.Substring(i, 1)) >> 8) And &HFF)
             val = val + 2
         Next
         Return b
