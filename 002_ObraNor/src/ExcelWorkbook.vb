@@ -183,9 +183,11 @@ Partial Public Class ExcelBIFF8Writer
 #End Region
 
         Public Sub Save(ByVal fname As String)
+            Dim fs As FileStream = Nothing
+            Dim writer As BinaryWriter = Nothing
             Try
-                Dim fs As FileStream = New FileStream(fname, FileMode.OpenOrCreate)
-                Dim writer As BinaryWriter = New BinaryWriter(fs)
+                fs = New FileStream(fname, FileMode.Create)
+                writer = New BinaryWriter(fs)
 
                 Save(writer)
 
@@ -194,9 +196,9 @@ Partial Public Class ExcelBIFF8Writer
                 fs.Close()
                 fs.Dispose()
 
-            Catch ex As Exception
-                Return
             Finally
+                If writer IsNot Nothing Then writer.Dispose()
+                If fs IsNot Nothing Then fs.Dispose()
             End Try
         End Sub
 
