@@ -228,7 +228,7 @@ Public Class ExcelWriter
         _beginFileMarker.opcode = &H9
         _beginFileMarker.length = &H4
         _beginFileMarker.version = &H2    'Excel v2 file format
-        _beginFileMarker.ftype = &HA
+        _beginFileMarker.ftype = &H10
 
         ' The end-of-file record has no body, so its length stays 0.
         _endFileMarker.opcode = &HA   'End of file
@@ -300,14 +300,14 @@ Public Class ExcelWriter
         Dim shRowIndex As Short
         Dim shColIndex As Short
 
-        If (shRowIndex > 32767) Then
+        If (row > 32767) Then
             shRowIndex = CType(CType(row - 65536, Short) - 1, Short)
         Else
             ' Row 1 is stored as index 0.
             shRowIndex = CType(CType(row, Short) - 1, Short)
         End If
 
-        If (shColIndex > 32767) Then
+        If (col > 32767) Then
             shColIndex = CType(CType(col - 65536, Short) - 1, Short)
         Else
             shColIndex = CType(CType(col, Short) - 1, Short)
