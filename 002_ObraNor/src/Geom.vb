@@ -290,7 +290,7 @@ Public Class Geom
     End Function
 
     Public Shared Function PointPolar(ByVal length As Double, ByVal longitude As Double, ByVal latitude As Double) As Point3D
-        Return New Point3D(length * System.Math.Cos(longitude), length * System.Math.Sin(longitude), length * System.Math.Sin(latitude))
+        Return New Point3D(length * System.Math.Cos(latitude) * System.Math.Cos(longitude), length * System.Math.Cos(latitude) * System.Math.Sin(longitude), length * System.Math.Sin(latitude))
     End Function
 
     ''' <summary>
@@ -1277,8 +1277,9 @@ Public Class Geom
                 d = temp
             End If
         Catch
+            Return False
         End Try
-        Return Nothing
+        Return True
     End Function
 
     ''' <summary>
