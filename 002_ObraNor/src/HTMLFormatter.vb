@@ -329,7 +329,7 @@ Public Class HTMLFormatter
 
         End If
         If (align IsNot Nothing) Then
-            space = "<TD HALIGN=""" & align & """>"
+            space = "<TD ALIGN=""" & align & """>"
         Else
             space = "<TD>"
         End If
@@ -419,8 +419,8 @@ Public Class HTMLFormatter
 #Region "Bookmark implementation"
     'API Bookmark writing
     Public Overrides Sub WriteBookmarkStart(ByVal mark As String)
-        ' Writes a link pointing to "#mark", not an anchor named mark.
-        Me.Writer.Write("<a href=""#" & mark & """>")
+        ' Writes an anchor named mark, so links to "#mark" can reach it.
+        Me.Writer.Write("<a name=""" & System.Net.WebUtility.HtmlEncode(mark) & """>")
     End Sub
     Public Overrides Sub WriteBookmarkEnd(ByVal mark As String)
         Me.Writer.Write("</a>")
