@@ -36,7 +36,10 @@ Public Class MetaFileUtilities
         If hdc.Equals(IntPtr.Zero) Then Return False
 
         hemf = GetEnhMetaFile(emfPlaybackFile)
-        If hemf.Equals(IntPtr.Zero) Then Return False
+        If hemf.Equals(IntPtr.Zero) Then
+            DeleteDC(hdc)
+            Return False
+        End If
 
         ' With a null buffer, the call returns the number of bytes needed. The second call must
         ' use the same map mode and reference DC so the data fits.
@@ -48,21 +51,21 @@ Public Class MetaFileUtilities
         ' The bits are already copied into lpBuffer, so the enhanced metafile handle is no longer
         ' needed.
         ret = DeleteEnhMetaFile(hemf)
-        If (ret = 0) Then Return False
+        If (ret = 0) Then Return ReleaseAll(hdc, lpBuffer, 0)
 
         hmf = SetMetaFileBitsEx(newBufferSize, lpBuffer)
-        If hmf.Equals(IntPtr.Zero) Then Return False
+        If hmf = 0 Then Return ReleaseAll(hdc, lpBuffer, 0)
 
         ' CopyMetaFile writes the file and returns a second handle, which is deleted separately
         ' from hmf.
         hmfCopy = CopyMetaFile(hmf, fileName)
-        If hmfCopy.Equals(IntPtr.Zero) Then Return False
+        If hmfCopy = 0 Then Return ReleaseAll(hdc, lpBuffer, hmf)
 
         ret = DeleteMetaFile(hmfCopy)
-        If ret = 0 Then Return False
+        If ret = 0 Then Return ReleaseAll(hdc, lpBuffer, hmf)
 
         ret = DeleteMetaFile(hmf)
-        If ret = 0 Then Return False
+        If ret = 0 Then Return ReleaseAll(hdc, lpBuffer, 0)
 
         Marshal.FreeHGlobal(lpBuffer)
 
@@ -70,6 +73,13 @@ Public Class MetaFileUtilities
         ret = DeleteDC(hdc)
         If (ret = 0) Then Return False
         Return True
+    End Function
+
+    Private Shared Function ReleaseAll(ByVal hdc As IntPtr, ByVal lpBuffer As IntPtr, ByVal hmf As Integer) As Boolean
+        If hmf <> 0 Then DeleteMetaFile(hmf)
+        Marshal.FreeHGlobal(lpBuffer)
+        DeleteDC(hdc)
+        Return False
     End Function
 
 End Class
