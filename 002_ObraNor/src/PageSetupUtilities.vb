@@ -60,6 +60,7 @@ Public Class PageSetupUtilities
                 Exit For
             End If
         Next
+        pd.Dispose()
 
         ' The Size in paperSizes will be preferred to the original size.
         If Not found Then _
