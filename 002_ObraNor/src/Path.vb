@@ -187,7 +187,7 @@ Public Class Path
     Public Shared Function IsFileClosed(ByVal fullPathFileName As String) As Boolean
         ' A closed file cannot be read (so write) and this raise an exeption
         Using reader As New IO.StreamReader(fullPathFileName)
-            Return Not reader.BaseStream.CanRead
+            Return reader.BaseStream.CanRead
         End Using
     End Function
 
@@ -848,7 +848,7 @@ WriteError:
     Public Shared Function CopyFile(ByVal sourcePath As String, ByVal destinationPath As String, ByVal overWriteIfExist As Boolean) As Boolean
         ' Controlla che esista il percorso di destinazione
         Dim parent As String = GetParent(destinationPath)
-        If Not IsDirectory(parent) AndAlso Not CreatePath(parent) Then Return False
+        If parent <> GetStandardPath(destinationPath) AndAlso Not IsDirectory(parent) AndAlso Not CreatePath(parent) Then Return False
         ' Copia il file
         Try
             System.IO.File.Copy(sourcePath, destinationPath, overWriteIfExist)
@@ -899,7 +899,7 @@ WriteError:
         If overWriteIfExist AndAlso IsFile(destinationPath) AndAlso Not KillFile(destinationPath) Then Return False
         ' Controlla che esista il percorso di destinazione
         Dim parent As String = GetParent(destinationPath)
-        If Not IsDirectory(parent) AndAlso Not CreatePath(parent) Then Return False
+        If parent <> GetStandardPath(destinationPath) AndAlso Not IsDirectory(parent) AndAlso Not CreatePath(parent) Then Return False
         ' Sposta il file
         Try
             System.IO.File.Move(sourcePath, destinationPath)
