@@ -343,7 +343,7 @@ Public Class PlainTextFormatter
 				alignment = node.CellStyle.Alignment
 			End If
 		End If
-		WritePaddedItem(node.AssignedWidth, GetCleanedText(text), alignment)
+		WritePaddedItem(If(node IsNot Nothing, node.AssignedWidth, 0), GetCleanedText(text), alignment)
 		Me.WriteChunk(Me.VerticalSymbol)
 	End Sub
 
