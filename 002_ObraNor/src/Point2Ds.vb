@@ -36,11 +36,12 @@ Public Class Point2Ds
         End Sub
         Protected Overrides Function CanChange(ByVal newX As Double, ByVal newY As Double) As Boolean
             ' Lets the owning list veto a coordinate change on this member.
-            Return Owner.CanChangeXY(Me, newX, newY)
+            Return Owner Is Nothing OrElse Owner.CanChangeXY(Me, newX, newY)
         End Function
         Protected Overrides Sub OnChanged()
             ' The cached winding is dropped before the hook runs, so an OnChangedXY handler
             ' that reads IsRightHandOrdered sees the new coordinates.
+            If Owner Is Nothing Then Return
             Owner.ResetBuffers()
             Owner.OnChangedXY(Me)
         End Sub
@@ -657,6 +658,7 @@ Public Class Point2Ds
     <EditorBrowsable(EditorBrowsableState.Never)>
     Public ReadOnly Property Items() As Object()
         Get
+            If Count = 0 Then Return New Object() {}
             Dim sA(Count - 1) As Object
             IListCopyTo(sA, 0)
             Return sA
@@ -724,8 +726,8 @@ Public Class Point2Ds
         ' The argument must be a Point2D array; any other array type throws here.
         Dim dest() As Point2D = CType(array, Point2D())
 
-        ' If needed, resize destination array
-        If dest.Length - index + 1 < _count Then ReDim Preserve dest(index + _count - 1)
+        ' Destination array must have room for all members
+        If dest.Length - index < _count Then Throw New ArgumentException("Not enough space.", "array")
 
         ' Copy members
         Dim i As Integer
