@@ -99,7 +99,7 @@ Public Class Point3Ds
 		If (array.Rank <> 1) Then
 			Throw New ArgumentException("Multidimensional array not allowed.", "array")
 		End If
-		If (index >= array.Length) Then
+		If (index > array.Length) Then
 			Throw New ArgumentException("Wrong starting index.", "array")
 		End If
 		' Count 3 into an array of length 5 from index 3 leaves 2 slots and throws.
@@ -557,8 +557,8 @@ Public Class Point3Ds
 	Public Sub CopyTo(array As Array, index As Integer)
 		' Any array other than a Point3D array throws InvalidCastException here.
 		Dim points As Point3D() = CType(array, Point3D())
-		If points.Length - index + 1 < Me._count Then
-			ReDim Preserve points(index + Me._count - 1)
+		If points.Length - index < Me._count Then
+			Throw New ArgumentException("Not enough space.", "array")
 		End If
 		For i As Integer = 0 To Me._count - 1
 			points(index + i) = Me._array(i)
@@ -642,8 +642,11 @@ Public Class Point3Ds
 	''' <param name="objB">Второй сравниваемый объект.</param>
 	''' <returns>True, если objA равен objB.</returns>
 	Overloads Shared Function Equals(objA As Object, objB As Object) As Boolean
+		If objA Is Nothing Then
+			Return objB Is Nothing
+		End If
 		Try
-			' Any exception, such as a null or non-list objA, ends in the Catch, and the function
+			' Any exception, such as a non-list objA, ends in the Catch, and the function
 			' yields False.
 			Return CType(objA, Point3Ds).Equals(objB)
 		Catch
@@ -852,12 +855,15 @@ Public Class Point3Ds
 		''' The owning list decides whether new coordinates are accepted.
 		''' </summary>
 		Protected Overrides Function CanChange(newX As Double, newY As Double, newZ As Double) As Boolean
+			If Me.Owner Is Nothing Then
+				Return True
+			End If
 			Return Me.Owner.CanChangeXYZ(Me, newX, newY, newZ)
 		End Function
 
 
 		Protected Overrides Sub OnChanged()
-			Me.Owner.OnChangedXYZ(Me)
+			If Me.Owner IsNot Nothing Then Me.Owner.OnChangedXYZ(Me)
 		End Sub
 
 	End Class
