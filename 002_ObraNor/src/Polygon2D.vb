@@ -1187,14 +1187,16 @@ fine_func:
 
             'Salto i vertici allineati sulla stessa y o sulla stessa x.
             If Datas.IsAEqualB(_array(next_min_vtx_j).Y, _array(next_vertex).Y, toll_allineamento) Then
-                Do While Datas.IsAEqualB(_array(next_min_vtx_j).Y, _array(next_vertex).Y, toll_allineamento)
+                Do While Datas.IsAEqualB(_array(next_min_vtx_j).Y, _array(next_vertex).Y, toll_allineamento) _
+                         AndAlso next_vertex <> next_min_vtx_j
                     next_vertex = GetNext(next_vertex)
                 Loop
                 next_vertex = GetPrev(next_vertex)
             End If
 
             If Datas.IsAEqualB(_array(next_min_vtx_j).X, _array(next_vertex).X, toll_allineamento) Then
-                Do While Datas.IsAEqualB(_array(next_min_vtx_j).X, _array(next_vertex).X, toll_allineamento)
+                Do While Datas.IsAEqualB(_array(next_min_vtx_j).X, _array(next_vertex).X, toll_allineamento) _
+                         AndAlso next_vertex <> next_min_vtx_j
                     next_vertex = GetNext(next_vertex)
                 Loop
                 next_vertex = GetPrev(next_vertex)
@@ -1911,11 +1913,11 @@ esci_outside:
                     If gia_usato(pos) = False AndAlso sBaseSwap < InterceptPoint(pos) Then
                         sBaseSwap = InterceptPoint(pos)
                         posCurrentSegment = pos
-                        gia_usato(pos) = True
                         todoNextFirst = True
                     End If
                 Next
                 If todoNextFirst = False Then Exit Do
+                gia_usato(posCurrentSegment) = True
 
                 todoNextFirst = False
                 'Cerco in avanti il primo punto a destra della retta.
