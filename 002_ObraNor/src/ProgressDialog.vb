@@ -52,6 +52,9 @@ Public Class ProgressDialog
         ' remove event handlers
         RemoveHandlers()
 
+        ' stop and release timer
+        _timer.Dispose()
+
         ' clear private instance
         If _currentInstance Is Me Then _currentInstance = Nothing
 
