@@ -57,6 +57,7 @@ Public Class RalnoTor
 
       Set(ByVal list As String())
          ' Rebuilds only when the checked strings differ in content or order.
+         If (list Is Nothing) Then list = New String() {}
          If (Not ItemsAreEqual(GetCheckedStrings(), list)) Then
             SetCheckedStrings(list)
          End If
