@@ -45,7 +45,8 @@ Public Class Registry
             key = HiveToKey(hive)
             ' CreateSubKey opens the key when it already exists, so an existing path also returns
             ' True. Missing intermediate keys of a multi-segment path are created too.
-            key.CreateSubKey(fullPath)
+            Dim subKey As RegistryKey = key.CreateSubKey(fullPath)
+            If Not subKey Is Nothing Then subKey.Close()
         Catch ex As Exception
             Return False
         Finally
