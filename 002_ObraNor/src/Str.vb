@@ -596,7 +596,7 @@ Public Class Str
             Return name
         End If
         '..here i is after first character of string and l is after last
-        For l = i + 1 To name.Length
+        For l = i + separator.Length To name.Length
             Select Case Asc(Mid(name, l, 1))
                 Case 45, 48 To 57 '" - " or "0-9"
 
