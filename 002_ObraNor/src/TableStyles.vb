@@ -116,11 +116,13 @@ Public Class TableStyle
     ''' edit that would change nothing.
     ''' </summary>
     Protected Function ValuesAreEquals(description As String, useMoreItemsPerRow As Boolean, itemsCountPerRow As Integer, widthFitting As Boolean, rawFormat As Boolean, charsNumberRaw As Integer, headerBackcolor As Color, cellBackcolors As Color(), useItemInterspace As Boolean, itemInterspace As Double) As Boolean
+        If Not String.Equals(description, _description) Then Return False
         If useMoreItemsPerRow <> _useMoreItemsPerRow OrElse itemsCountPerRow <> _itemsCountPerRow OrElse widthFitting <> _widthFitting OrElse rawFormat <> _rawFormat OrElse charsNumberRaw <> _charsNumberRaw OrElse headerBackcolor <> _headerBackcolor OrElse Not Datas.ArraysAreEqual(cellBackcolors, _cellBackcolors) OrElse useItemInterspace <> _useItemInterspace OrElse itemInterspace <> _itemInterspace Then Return False
         Return True
     End Function
 
     Public Function ValuesAreEquals(obj As TableStyle, testDescription As Boolean, caseSensitive As Boolean) As Boolean
+        If testDescription AndAlso Not String.Equals(obj._description, _description, If(caseSensitive, StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase)) Then Return False
         If obj._useMoreItemsPerRow <> _useMoreItemsPerRow OrElse obj._itemsCountPerRow <> _itemsCountPerRow OrElse obj._widthFitting <> _widthFitting OrElse obj._rawFormat <> _rawFormat OrElse obj._charsNumberRaw <> _charsNumberRaw OrElse obj._headerBackcolor <> _headerBackcolor OrElse Not Datas.ArraysAreEqual(obj._cellBackcolors, _cellBackcolors) OrElse obj._useItemInterspace <> _useItemInterspace OrElse obj._itemInterspace <> _itemInterspace Then Return False
         Return True
     End Function
