@@ -147,7 +147,7 @@ Public Class TextStyle
     Public Function ValuesAreEquals(obj As TextStyle, testDescription As Boolean, caseSensitive As Boolean) As Boolean
         Dim testDescriptionValue As Boolean
         If testDescription Then
-            testDescriptionValue = String.Compare(obj._description, _description, True) = 0
+            testDescriptionValue = String.Compare(obj._description, _description, Not caseSensitive) = 0
         Else
             testDescriptionValue = True
         End If
