@@ -276,6 +276,11 @@ Partial Public Class VirtualDrawer
                     _pens(i).Dispose()
                 Next i
             End If
+            If Not _penBrushes Is Nothing Then
+                For i = 0 To _penBrushes.Length - 1
+                    _penBrushes(i).Dispose()
+                Next i
+            End If
             If Not _brushes Is Nothing Then
                 For i = 0 To _brushes.Length - 1
                     _brushes(i).Dispose()
@@ -468,9 +473,11 @@ Partial Public Class VirtualDrawer
 
             _graphics.DrawString(text, _fonts(_fonts.Length - 1), _brushes(_brushes.Length - 1), X, Y)
 
-            ' The box grows by twice the measured width and upward by the height. At (100, 50)
-            ' with a 40 by 12 text it reaches (180, 38).
-            _box.Update(X + 2.0 * PS.Width, Y - PS.Height)
+            ' The box grows to the far corner of the measured text, taken back from device units
+            ' into the box's own coordinates.
+            Dim bx, by As Double
+            FromBoundingAreaTo2D(X + PS.Width, Y + PS.Height, bx, by)
+            _box.Update(bx, If(_useBoundingArea, by, -by))
         End If
 
     End Sub
@@ -502,6 +509,8 @@ Partial Public Class VirtualDrawer
             End With
             path.Transform(matrix)
             _graphics.FillPath(_brushes(_brushes.Length - 1), path)
+            path.Dispose()
+            matrix.Dispose()
         End If
 
     End Sub
@@ -608,15 +617,13 @@ Partial Public Class VirtualDrawer
     End Sub
 
     ''' <summary>
-    ''' The diagonal names cross over between GDI and GDI+. Any other code returns HatchStyle value
+    ''' GDI codes 0 to 5 equal the GDI+ hatch styles. Any other code returns HatchStyle value
     ''' 0.
     ''' </summary>
     Public Shared Function GDIToGDIPlusBrushStyle(ByVal code As Integer) As System.Drawing.Drawing2D.HatchStyle
         Select Case code
-            Case HS_FDIAGONAL
-                Return System.Drawing.Drawing2D.HatchStyle.BackwardDiagonal
-            Case HS_BDIAGONAL
-                Return System.Drawing.Drawing2D.HatchStyle.ForwardDiagonal
+            Case HS_VERTICAL To HS_DIAGCROSS
+                Return CType(code, System.Drawing.Drawing2D.HatchStyle)
         End Select
     End Function
 
@@ -638,7 +645,8 @@ Partial Public Class VirtualDrawer
             hPen = SelectObject(_hDC, pen)
             ' si ya se tenian pushed
             If _hPens Is Nothing Then
-                ReDim _hPens(0)
+                ReDim _hPens(1)
+                _hPens(0) = hPen
             Else
                 ReDim Preserve _hPens(_hPens.Length)
             End If
@@ -832,7 +840,7 @@ Partial Public Class VirtualDrawer
             y = ((_boundingArea.Bottom - yba) / _ratioY) + _lastBox.Min.Y
         Else
             x = xba + _lastBox.Min.X
-            y = -yba + _lastBox.Min.Y
+            y = -yba - _lastBox.Min.Y
         End If
     End Sub
 
@@ -863,11 +871,11 @@ Partial Public Class VirtualDrawer
     ''' </summary>
     <StructLayout(LayoutKind.Sequential, Pack:=1)>
     Public Structure LOGFONT
-        Dim lfHeight As Long
-        Dim lfWidth As Long
-        Dim lfEscapement As Long
-        Dim lfOrientation As Long
-        Dim lfWeight As Long
+        Dim lfHeight As Integer
+        Dim lfWidth As Integer
+        Dim lfEscapement As Integer
+        Dim lfOrientation As Integer
+        Dim lfWeight As Integer
         Dim lfItalic As Byte
         Dim lfUnderline As Byte
         Dim lfStrikeOut As Byte
