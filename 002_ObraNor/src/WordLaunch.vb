@@ -24,6 +24,7 @@ Public Class WordLaunch
                   """ printername drivername portname", AppWinStyle.MinimizedFocus)
 
         End Select
+        Return True
     End Function
 
     ''' <summary>
