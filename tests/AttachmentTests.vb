@@ -59,6 +59,15 @@ Public Class AttachmentTests
             a.btnClear.PerformClick()
             Assert.Equal(0, a.listFiles.Items.Count)
             Assert.True(a.btnAdd.Enabled)
+
+            ' Five files dropped together: the four that fit are added, the fifth is refused.
+            Dim dropped As String() = {"a", "b", "c", "d", "e"}.Select(Function(n) NewFile(files, n & ".pdf", 10)).ToArray()
+            Dim drop As New DragEventArgs(New DataObject(DataFormats.FileDrop, dropped), 0, 0, 0, DragDropEffects.All, DragDropEffects.None)
+            Messages.Clear()
+            Deliver(a.listFiles, "OnDragEnter", drop)
+            Deliver(a.listFiles, "OnDragDrop", drop)
+            Assert.Equal(4, a.listFiles.Items.Count)
+            Assert.Contains("Non si possono aggiungere altri file", Messages.Single())
         End Using
     End Sub
 

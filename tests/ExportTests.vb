@@ -62,6 +62,8 @@ Public Class ExportTests
         Using form As ChooseInvoiceForm = OpenOnFirstInvoice()
             folder = ChooseOutputFolder(form)
             FillInvoiceTabs(form)
+            form.CodiceDestinatarioControl1.Dati = "XYZ789"
+            Pick(form.PagamentoControl1.cmbSplitPayment, Items(form.PagamentoControl1.cmbSplitPayment).First(Function(i) i.Contains("Differita")))
             Dim r As RitenutaControl = form.RitenutaControl1
             Pick(r.cmbTipoRitenuta, "RT02")
             Pick(r.cmbCausalePagamento, "A")
@@ -84,7 +86,8 @@ Public Class ExportTests
             For Each expected In {"<TipoRitenuta>RT02</TipoRitenuta>", "<CausalePagamento>A</CausalePagamento>", "<ImportoRitenuta>10.00</ImportoRitenuta>",
                                   "<NumeroBollo>B-1</NumeroBollo>", "<ImportoBollo>2.00</ImportoBollo>",
                                   "<IdDocumento>ORD-7</IdDocumento>", "<CodiceCUP>CUP70</CodiceCUP>", "<CodiceCIG>CIG70</CodiceCIG>",
-                                  "<IdDocumento>CTR-3</IdDocumento>", "<CodiceCIG>CIG30</CodiceCIG>"}
+                                  "<IdDocumento>CTR-3</IdDocumento>", "<CodiceCIG>CIG30</CodiceCIG>",
+                                  "<CodiceDestinatario>XYZ789</CodiceDestinatario>", "<ImportoPagamento>161.00</ImportoPagamento>"}
                 Assert.Contains(expected, text)
             Next
             Dim doc As New XmlDocument()

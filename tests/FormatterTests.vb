@@ -8,6 +8,7 @@ Public Class FormatterTests
         f.WriteDocumentHeader()
         f.WriteParagraph("Rapporto trimestrale", styles.BigStyle)
         f.WriteParagraph("Vendite per zona e per mese.")
+        f.WriteText("Importi {in euro}", True)
         f.WriteText("Fonte: C:\Vendite\caffè perché.dbf", True)
         Dim columns As New ColumnPackager()
         Dim zona As ColumnNode = columns.AddNode("zona", "Zona", 30)
@@ -69,6 +70,7 @@ Public Class FormatterTests
             Assert.Contains(expected, rtf)
         Next
         Assert.Equal(rtf.Count(Function(c) c = "{"c), rtf.Count(Function(c) c = "}"c))
+        Assert.Contains("Importi \{in euro\}", rtf)
     End Sub
 
     <Fact>
@@ -79,6 +81,7 @@ Public Class FormatterTests
         End Using
         Dim bytes As Byte() = System.IO.File.ReadAllBytes(file)
         Assert.Equal(9, BitConverter.ToUInt16(bytes, 0))
+        Assert.Equal(&H10, BitConverter.ToUInt16(bytes, 6)) ' a worksheet
         Dim text As String = Encoding.GetEncoding(28591).GetString(bytes)
         For Each expected In {"Rapporto trimestrale", "Zona", "Mesi", "Gennaio", "Febbraio", "Sud (città)", "90", "Fonte: C:\Vendite\caffè perché.dbf"}
             Assert.Contains(expected, text)

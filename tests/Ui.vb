@@ -120,6 +120,14 @@ Public Module Ui
         Return form
     End Function
 
+    ''' <summary>
+    ''' Calls the control's protected handler with the event the window system would deliver (Xvfb
+    ''' has no window manager to route real input).
+    ''' </summary>
+    Public Sub Deliver(ByVal target As Control, ByVal handler As String, ByVal e As EventArgs)
+        target.GetType().GetMethod(handler, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(target, {e})
+    End Sub
+
     ''' <summary>Moves the focus into the control and out again, as a user does.</summary>
     Public Sub Leave(ByVal c As Control)
         Dim page As Control = c

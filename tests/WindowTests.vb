@@ -120,14 +120,6 @@ Public Class WindowTests
         Return t
     End Function
 
-    ''' <summary>
-    ''' Calls the control's protected handler with the event the window system would deliver (Xvfb
-    ''' has no window manager to route real input).
-    ''' </summary>
-    Private Shared Sub Deliver(ByVal target As Control, ByVal handler As String, ByVal e As EventArgs)
-        target.GetType().GetMethod(handler, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(target, {e})
-    End Sub
-
     ''' <summary>Delivers a left click at the point, in the control's coordinates.</summary>
     Private Shared Sub ClickAt(ByVal target As Control, ByVal x As Integer, ByVal y As Integer)
         Dim e As New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)
