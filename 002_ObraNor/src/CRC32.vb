@@ -97,7 +97,6 @@ Public Class CRC32
                 reader = New System.IO.BinaryReader(stream)
                 srcBytes = reader.ReadBytes(CInt(stream.Length))
                 reader.Close()
-                stream.Close()
             End Using
             crcHex = ComputeHex(srcBytes)
             Return True

@@ -191,11 +191,6 @@ Partial Public Class ExcelBIFF8Writer
 
                 Save(writer)
 
-                writer.Close()
-                writer.Dispose()
-                fs.Close()
-                fs.Dispose()
-
             Finally
                 If writer IsNot Nothing Then writer.Dispose()
                 If fs IsNot Nothing Then fs.Dispose()

@@ -36,10 +36,7 @@ Public Class MetaFileUtilities
         If hdc.Equals(IntPtr.Zero) Then Return False
 
         hemf = GetEnhMetaFile(emfPlaybackFile)
-        If hemf.Equals(IntPtr.Zero) Then
-            DeleteDC(hdc)
-            Return False
-        End If
+        If hemf.Equals(IntPtr.Zero) Then Return ReleaseAll(hdc, IntPtr.Zero, 0)
 
         ' With a null buffer, the call returns the number of bytes needed. The second call must
         ' use the same map mode and reference DC so the data fits.
