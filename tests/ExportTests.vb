@@ -26,12 +26,29 @@ Public Class ExportTests
                 Assert.Contains(expected, text)
             Next
             Assert.Equal("00001", doc.SelectSingleNode("//ProgressivoInvio").InnerText)
+            Assert.Equal("SC", doc.SelectSingleNode("//DettaglioLinee[Descrizione='Consulenza esente']/TipoCessionePrestazione")?.InnerText) ' a 10% discount
+            Assert.Equal("PZ", doc.SelectSingleNode("//DettaglioLinee[Descrizione='Viti inox']/UnitaMisura").InnerText)
+            Assert.Null(doc.SelectSingleNode("//DettaglioLinee[Descrizione='Riga descrittiva']/UnitaMisura"))
 
             form.btnExport.PerformClick()
             Dim second As String = System.IO.Path.Combine(folder, "IT01234567897_00002.xml")
             Assert.True(File.Exists(second))
             doc.Load(second)
             Assert.Equal("00002", doc.SelectSingleNode("//ProgressivoInvio").InnerText)
+
+            ' The next file exists and another program holds it.
+            Dim third As String = System.IO.Path.Combine(folder, "IT01234567897_00003.xml")
+            Using held As New FileStream(third, FileMode.Create, FileAccess.ReadWrite, FileShare.None)
+                Messages.Clear()
+                form.btnExport.PerformClick()
+            End Using
+            Assert.Contains(Messages, Function(m) m.Contains("sembra essere in uso"))
+
+            ' Signing takes the certificate that the setting names.
+            DorveRen.My.MySettings.Default("CertificatePath") = RepoFile("tests/data/cert_key.p12")
+            form.chkDigitalSigning.Checked = True
+            form.btnExport.PerformClick()
+            Assert.True(File.Exists(third & ".p7m"), String.Join(" | ", Messages))
         End Using
     End Sub
 

@@ -13,7 +13,7 @@ Public Class FormatterTests
         Dim columns As New ColumnPackager()
         Dim zona As ColumnNode = columns.AddNode("zona", "Zona", 30)
         Dim mesi As ColumnNode = columns.AddNode("mesi", "Mesi", 40)
-        Dim gen As ColumnNode = columns.AddNode("gen", "Gennaio", 20)
+        Dim gen As ColumnNode = columns.AddNode("gen", "Gennaio", 20, True, ColumnNode.ContentType.IntegerA, "", 20, "", Nothing, Nothing)
         Dim feb As ColumnNode = columns.AddNode("feb", "Febbraio", 20)
         For Each child As ColumnNode In {gen, feb}
             mesi.AddChild(columns.IndexOf(child))
@@ -22,7 +22,7 @@ Public Class FormatterTests
         f.ColumnPackager = columns
         f.WriteTableStart()
         f.WriteTableHeader()
-        For Each row As String() In {New String() {"Nord", "120", "130"}, New String() {"Sud (città)", "90", "a<b"}}
+        For Each row As String() In {New String() {"Nord", "120", "130"}, New String() {"Sud <città>", "40000", "a<b"}}
             f.WriteTableRowStart()
             f.WriteTableRowItem(zona, False, row(0), TextCoding.Standard)
             f.WriteTableRowItem(gen, False, row(1), TextCoding.Standard)
@@ -51,13 +51,14 @@ Public Class FormatterTests
     End Sub
 
     <Fact>
-    Public Sub HtmlNestsTheHeadersAndEscapesSimpleMath()
+    Public Sub HtmlNestsTheHeadersAndEscapesTheCells()
         Dim html As String = WriteText(Function(w, d) New HTMLFormatter(w, d))
         Assert.Contains("<TITLE>Vendite</TITLE>", html)
         Assert.Contains("<TABLE", html)
         Assert.Contains("<TH COLSPAN=""2"" ROWSPAN=""1""><DIV ALIGN=""center"">Mesi</DIV></TH>", html)
         Assert.Contains("<TH COLSPAN=""1"" ROWSPAN=""2""><DIV ALIGN=""center"">Zona</DIV></TH>", html)
         Assert.Contains("<TD>a&lt;b</TD>", html)
+        Assert.Contains("<TD>Sud &lt;citt&agrave;&gt;</TD>", html)
         Assert.Contains("Fonte: C:\Vendite\caff&egrave; perch&eacute;.dbf<BR/>", html)
         Assert.Contains("Nord</TD>", html)
     End Sub
@@ -83,9 +84,10 @@ Public Class FormatterTests
         Assert.Equal(9, BitConverter.ToUInt16(bytes, 0))
         Assert.Equal(&H10, BitConverter.ToUInt16(bytes, 6)) ' a worksheet
         Dim text As String = Encoding.GetEncoding(28591).GetString(bytes)
-        For Each expected In {"Rapporto trimestrale", "Zona", "Mesi", "Gennaio", "Febbraio", "Sud (città)", "90", "Fonte: C:\Vendite\caffè perché.dbf"}
+        For Each expected In {"Rapporto trimestrale", "Zona", "Mesi", "Gennaio", "Febbraio", "Sud <città>", "Fonte: C:\Vendite\caffè perché.dbf"}
             Assert.Contains(expected, text)
         Next
+        Assert.Contains(Encoding.GetEncoding(28591).GetString(BitConverter.GetBytes(40000.0)), text) ' a number cell, past the integer cell's range
     End Sub
 
 End Class

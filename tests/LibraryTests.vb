@@ -43,6 +43,31 @@ Public Class LibraryTests
             Return loaded
         End Function
 
+        ''' <summary>Saves an empty last entry, an empty array and no window positions, then what follows.</summary>
+        Public Function EmptiesThroughStream() As String()()
+            Dim text As New StringWriter()
+            Using writer As New XmlTextWriter(text)
+                writer.WriteStartElement("prefs")
+                SaveArray(writer, "names", {"ALFA", ""})
+                SaveArray(writer, "none", New String() {})
+                SaveWindowPositions(writer)
+                SaveArray(writer, "after", {"BETA"})
+                writer.WriteEndElement()
+            End Using
+            Dim names As String() = Nothing, none As String() = Nothing, after As String() = Nothing
+            Using reader As New XmlTextReader(New StringReader(text.ToString()))
+                reader.ReadToFollowing("names")
+                LoadArray(reader, names)
+                reader.ReadToFollowing("none")
+                LoadArray(reader, none)
+                reader.ReadToFollowing("windowpositions")
+                LoadWindowPositions(reader)
+                reader.ReadToFollowing("after")
+                LoadArray(reader, after)
+            End Using
+            Return {names, none, after}
+        End Function
+
         Public Sub Announce(ByVal param As Object)
             RaiseChangedEvent(param)
         End Sub
@@ -74,6 +99,10 @@ Public Class LibraryTests
             Dim streamed As New SamplePrefs()
             streamed.SaveDesktopBounds(form)
             Assert.Equal({"ALFA", "BETA"}, streamed.ThroughStream({"ALFA", "BETA"}))
+            Dim empties As String()() = New SamplePrefs().EmptiesThroughStream()
+            Assert.Equal({"ALFA", ""}, empties(0))
+            Assert.Null(empties(1))
+            Assert.Equal({"BETA"}, empties(2))
             For Each prefs As SamplePrefs In {loaded, streamed}
                 form.DesktopBounds = New System.Drawing.Rectangle(0, 0, 100, 100)
                 prefs.LoadDesktopBounds(form)
@@ -295,6 +324,22 @@ Public Class LibraryTests
         AsciiWriter.WriteAllLines(file, {"uno", "due"})
         AsciiReader.ReadAllLines(file, lines)
         Assert.Equal({"uno", "due"}, lines)
+
+        ' Empty items at the end of a line, then the rest of a line after one item.
+        AsciiWriter.WriteAllLines(file, {"x;;", ";", "a;b"})
+        Using r As New AsciiReader(file)
+            r.Separator = ";"
+            Dim items(4) As String
+            For i As Integer = 0 To 4
+                r.Read(items(i))
+            Next
+            Assert.Equal({"x", "", "", "", ""}, items)
+            r.Read(text)
+            r.ReadLine(line)
+            Assert.True(r.EOF)
+        End Using
+        Assert.Equal("a", text)
+        Assert.Equal("b", line)
     End Sub
 
 End Class

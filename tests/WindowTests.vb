@@ -1,7 +1,24 @@
 Public Class WindowTests
 
+    Private Class RecordingCommander
+        Inherits BaseWindowCommander
+
+        Public Data As Object
+
+        Public Sub New(ByVal window As BaseWindow)
+            MyBase.New(window)
+        End Sub
+
+        Public Overrides Function ExecuteCommand(ByVal code As Integer, ByVal data As Object) As Boolean
+            Me.Data = data
+            Return MyBase.ExecuteCommand(code, data)
+        End Function
+    End Class
+
     Private Class AppWindow
         Inherits BaseWindow
+
+        Public Commander As RecordingCommander
 
         Public QuitItem As ToolStripMenuItem
         Public CopyItem As ToolStripMenuItem
@@ -11,6 +28,15 @@ Public Class WindowTests
         Public Sub New()
             Initialize()
             AddHandlers()
+        End Sub
+
+        Protected Overrides Function CreateCommander() As BaseWindowCommander
+            Commander = New RecordingCommander(Me)
+            Return Commander
+        End Function
+
+        Public Sub Run(ByVal code As Integer, ByVal data As Object)
+            ExecuteCommand(code, data)
         End Sub
 
         Protected Overrides Sub SetupMenus()
@@ -48,6 +74,24 @@ Public Class WindowTests
             Assert.False(w.CopyItem.Enabled)
             Assert.True(w.QuitButton.Enabled)
             Assert.False(w.CopyButton.Enabled)
+            w.QuitItem.PerformClick()
+            Application.DoEvents()
+            Assert.False(w.Visible)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CommandsGetTheirDataAndStillRunAfterACancelledClose()
+        Using w As New AppWindow()
+            w.Show()
+            w.Run(CommandCodes.Copy, "riga 3")
+            Assert.Equal("riga 3", w.Commander.Data)
+            Dim keepOpen As Boolean = True
+            AddHandler w.Closing, Sub(sender, e) e.Cancel = keepOpen
+            w.Close()
+            Application.DoEvents()
+            Assert.True(w.Visible)
+            keepOpen = False
             w.QuitItem.PerformClick()
             Application.DoEvents()
             Assert.False(w.Visible)

@@ -240,7 +240,7 @@ Public Class ChooseInvoiceForm
     End Sub
 
     Private Function GetCertificatePath() As String
-        Return "C:\Users\Utente\Desktop\Sviluppo\Selvelio\FatturaPA\Certificati\cert_key.p12"
+        Return My.Settings.CertificatePath
     End Function
 
     Private Function GetCertificate() As System.Security.Cryptography.X509Certificates.X509Certificate2
@@ -408,7 +408,8 @@ Public Class ChooseInvoiceForm
 
         cmbCustomer.Sorted = True
 
-        cmbCustomer.Items.Add(New CustomerItem)
+        Dim allCustomers As New CustomerItem
+        cmbCustomer.Items.Add(allCustomers)
 
         Dim customerKeys As String() = _manager.CustomerKeys
         Dim customerNames As String() = _manager.CustomerNames
@@ -418,8 +419,9 @@ Public Class ChooseInvoiceForm
             cmbCustomer.Items.Add(customer)
         Next
 
+        ' The sorted combo shows "Tutti" last, so it is selected by item, not by index 0.
         If cmbCustomer.Items.Count > 0 Then
-            cmbCustomer.SelectedIndex = 0
+            cmbCustomer.SelectedItem = allCustomers
         End If
 
         cmbCustomer.ResumeLayout(True)
@@ -1233,19 +1235,23 @@ Public Class ChooseInvoiceForm
 
 
             ' Probes the existing file before the real write. The real write then truncates it
-            ' with FileMode.Create.
-            Dim tempStream As New FileStream(path, System.IO.FileMode.OpenOrCreate)
-            If Not tempStream.CanWrite Then
+            ' with FileMode.Create. A file that another program holds cannot be opened at all.
+            Dim tempStream As FileStream = Nothing
+            Try
+                tempStream = New FileStream(path, System.IO.FileMode.OpenOrCreate)
+            Catch ex As IOException
+            End Try
+            If tempStream Is Nothing OrElse Not tempStream.CanWrite Then
                 mb = MsgBox("Il file """ + path + """ sembra essere in uso. Proseguire comunque?",
                             MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.Critical,
                             "Attenzione")
-                tempStream.Dispose()
+                tempStream?.Dispose()
 
                 If mb = MsgBoxResult.No Then
                     Exit Sub
                 End If
             End If
-            tempStream.Dispose()
+            tempStream?.Dispose()
         End If
 
         If Not outError Then

@@ -284,7 +284,7 @@ Public Class FEBuilder
         ' both be set before Fill; this step reads each of them.
         CalculateImportoTotale()
 
-        Dim main As XmlElement = _document.CreateElement("ns2:FatturaElettronica", "ns2")
+        Dim main As XmlElement = _document.CreateElement("ns2:FatturaElettronica", "http://ivaservizi.agenziaentrate.gov.it/docs/xsd/fatture/v1.2")
         Dim vers As XmlAttribute = _document.CreateAttribute("versione")
 
         vers.Value = FE_VERSION
@@ -723,7 +723,7 @@ Public Class FEBuilder
 
         If lineHasAmounts Then
             CreateElement(dettaglioLinee, "Quantita", QuantityToString(quantita))
-            CreateElement(dettaglioLinee, "UnitaMisura", unitaMisura)
+            CreateOptionalElement(dettaglioLinee, "UnitaMisura", unitaMisura)
             CreateElement(dettaglioLinee, "PrezzoUnitario", CurrencyToString(prezzoUnitario, 4))
             ' A positive reduction per unit is written as a discount (SC). A negative one is
             ' written as a surcharge (MG) with the sign removed, so Importo is never negative.
@@ -813,10 +813,10 @@ Public Class FEBuilder
                 ReDim Preserve valuesStr(0 To valuesStr.Length)
                 ReDim Preserve values(0 To values.Length)
             End If
+            If signible Then prevSign = sign
             If ch.Length > 0 Then
                 valuesStr(valuesStr.Length - 1) = ch
                 values(values.Length - 1) = Double.Parse(ch) * prevSign
-                prevSign = sign
             End If
         Next
 

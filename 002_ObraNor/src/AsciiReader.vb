@@ -21,6 +21,11 @@ Public Class AsciiReader
     Private m_pos As Integer = 0
     Private m_lineLen As Integer = 0
     Private m_line As String = ""
+    ''' <summary>
+    ''' True while m_pos is left on a trailing separator that already ended an item, so that
+    ''' separator only stands before the line's last, empty item.
+    ''' </summary>
+    Private m_separatorPassed As Boolean
     Private m_forcePoint As Boolean = True
 
     ''' <summary>Constructor</summary>
@@ -198,6 +203,7 @@ Public Class AsciiReader
             m_lineCount += 1
             m_lineLen = m_line.Length
             m_pos = 0
+            m_separatorPassed = False
         End If
         t = m_line.IndexOf(m_separator, m_pos)
         Select Case t
@@ -207,15 +213,17 @@ Public Class AsciiReader
                 item = m_line.Substring(m_pos)
                 m_pos = m_lineLen
             ' The separator is the last character: m_pos is left on it so the next read returns
-            ' the empty item after it, e.g. "a,b," reads "a", "b" and "".
+            ' the empty item after it, e.g. "a,b," reads "a", "b" and "", and "a,," reads "a",
+            ' "" and "".
             Case m_lineLen - 1
-                If t = m_pos Then
+                If t = m_pos AndAlso m_separatorPassed Then
                     item = ""
                     m_pos = t + 1
                 Else
                     l = t - m_pos
                     item = m_line.Substring(m_pos, l)
                     m_pos = t
+                    m_separatorPassed = True
                 End If
             Case Else
                 l = t - m_pos
@@ -239,7 +247,13 @@ Public Class AsciiReader
                 m_lineLen = Len(m_line)
                 data = m_line
             Case m_lineLen - 1
-                data = ""
+                ' Only a separator that already ended an item leaves nothing; otherwise the last
+                ' character is the rest of the line.
+                If m_separatorPassed Then
+                    data = ""
+                Else
+                    data = m_line.Substring(m_pos)
+                End If
             Case Else
                 data = m_line.Substring(m_pos)
         End Select

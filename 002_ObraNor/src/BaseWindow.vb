@@ -36,12 +36,13 @@ Public Class BaseWindow
     End Sub
 
     ''' <summary>
-    ''' Terminate runs before the base class raises the Closing event.
+    ''' Terminate runs once the window has closed, so a close that a Closing handler cancels
+    ''' leaves the commands working.
     ''' </summary>
-    Protected Overrides Sub OnClosing(ByVal e As CancelEventArgs)
+    Protected Overrides Sub OnClosed(ByVal e As EventArgs)
         Terminate()
 
-        MyBase.OnClosing(e)
+        MyBase.OnClosed(e)
 
     End Sub
 
@@ -295,7 +296,7 @@ Public Class BaseWindow
         Dim processed As Boolean
 
         If Not Me._commander Is Nothing Then
-            processed = _commander.ExecuteCommand(code, Me.Enabled)
+            processed = _commander.ExecuteCommand(code, data)
         End If
 
         ' Refreshing after the commander lets enabled states reflect the command's effect. Quit is

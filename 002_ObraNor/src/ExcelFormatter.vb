@@ -458,11 +458,11 @@ Public Class ExcelFormatter
         Dim intValue As Integer
 
         ' Val reads only the leading numeric part and gives 0 for text that does not start
-        ' with a number. ExcelWriter stores the result as a Short, so it must lie in
-        ' -32768..32767.
+        ' with a number. ExcelWriter stores an integer cell as a Short, which the sheet reads
+        ' unsigned, so values outside 0..32767 are written as a number cell.
         intValue = CInt(Val(text))
         EnsureHeaderAndFooter()
-        _excelWriter.WriteValue(ExcelWriter.ValueTypes.xlsInteger, ExcelWriter.CellFont.xlsFont0, ExcelWriter.CellAlignment.xlsLeftAlign, ExcelWriter.CellHiddenLocked.xlsNormal, _currentCell.Row, _currentCell.Column, intValue)
+        _excelWriter.WriteValue(If(intValue < 0 OrElse intValue > Short.MaxValue, ExcelWriter.ValueTypes.xlsNumber, ExcelWriter.ValueTypes.xlsInteger), ExcelWriter.CellFont.xlsFont0, ExcelWriter.CellAlignment.xlsLeftAlign, ExcelWriter.CellHiddenLocked.xlsNormal, _currentCell.Row, _currentCell.Column, intValue)
         _currentCell.Column += 1
     End Sub
 

@@ -299,9 +299,9 @@ Public Class HTMLFormatter
 
     'Scrive spazio prefissato a tag del testo contenuto
     Public Overrides Sub WriteTableRowItem(ByVal node As ColumnNode, ByVal isHeader As Boolean, ByVal text As String, ByVal coding As TextCoding)
-        ' Always requests raw output; WriteTableItem switches to cleaned output for the SimpleMath
-        ' and Html codings.
-        WriteTableItem(node, text, True, coding)
+        ' Cell text is always escaped, whatever its coding; only the non-breaking space that
+        ' WriteTableItem puts in an empty cell is written raw.
+        WriteTableItem(node, text, False, coding)
 
     End Sub
 
@@ -319,6 +319,7 @@ Public Class HTMLFormatter
         If (text Is Nothing OrElse text.Length = 0) Then
             ' Empty or Nothing text becomes a non-breaking space so the cell has content.
             text = "&nbsp;"
+            isRaw = True
         End If
         If (node.CellStyle IsNot Nothing) Then
             ' Left and Justify leave align Nothing, giving a plain "<TD>".

@@ -386,7 +386,9 @@ Public Class PrefsBase
         Dim v As String
 
         ' The reader must be on the container's start tag. Reading stops at the first end tag
-        ' reached here, which closes the container.
+        ' reached here, which closes the container. A container saved with no entries has no end
+        ' tag, so nothing is read.
+        If reader.IsEmptyElement Then Return
         While reader.Read
             Select Case reader.NodeType
 
@@ -439,6 +441,8 @@ Public Class PrefsBase
         Dim index As Integer
         Dim val As String
 
+        ' An array saved with no entries has no end tag, so nothing is read.
+        If reader.IsEmptyElement Then Return
         ' parse the list entries
         While reader.Read
             Select Case reader.NodeType
@@ -465,9 +469,15 @@ Public Class PrefsBase
                                         indexExists = True
                                     End If
                                     If (String.Compare(reader.Name(), "value", True) = 0) Then
-                                        reader.Read()
-                                        val = reader.Value()
-                                        reader.Read()
+                                        ' An empty value is saved self-closing, with no text or
+                                        ' end tag to read past.
+                                        If reader.IsEmptyElement Then
+                                            val = ""
+                                        Else
+                                            reader.Read()
+                                            val = reader.Value()
+                                            reader.Read()
+                                        End If
                                         valueExists = True
                                     End If
                                 Case XmlNodeType.EndElement

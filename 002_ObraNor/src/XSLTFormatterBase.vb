@@ -174,6 +174,8 @@ Public MustInherit Class XSLTFormatterBase
 			If formatting Is Nothing OrElse formatting.Length = 0 Then
 				Dim d As Integer = 6 'automatic number computation
 				decimalFormat = NumberPackaging.GetDecimalFormatting(d)
+			Else
+				decimalFormat = formatting
 			End If
 		Else
 			decimalFormat = formatting

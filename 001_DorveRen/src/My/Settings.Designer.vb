@@ -45,6 +45,18 @@ Namespace My
                 Return CType(Me("DrivesFolder"),String)
             End Get
         End Property
+
+        '''<summary>
+        '''  The PKCS#12 file that signs the exported invoices.
+        '''</summary>
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("C:\Users\Utente\Desktop\Sviluppo\Selvelio\FatturaPA\Certificati\cert_key.p12")>  _
+        Public ReadOnly Property CertificatePath() As String
+            Get
+                Return CType(Me("CertificatePath"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
