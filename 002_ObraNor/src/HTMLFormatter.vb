@@ -310,12 +310,6 @@ Public Class HTMLFormatter
         Dim space As String
         Dim cleanedText As String
 
-
-        ' These codings go through GetCleanedText with their coding instead of being written
-        ' verbatim.
-        If (coding = TextCoding.SimpleMath OrElse coding = TextCoding.Html) Then
-            isRaw = False
-        End If
         If (text Is Nothing OrElse text.Length = 0) Then
             ' Empty or Nothing text becomes a non-breaking space so the cell has content.
             text = "&nbsp;"

@@ -168,17 +168,13 @@ Public MustInherit Class XSLTFormatterBase
 		Dim factor As Double
 		Dim text As String = ""
 		Dim useSmartFormatting As Boolean = True
-		Dim decimalFormat As String = ""
+		Dim decimalFormat As String = formatting
 		If isNumber Then
 			factor = 1.0R
 			If formatting Is Nothing OrElse formatting.Length = 0 Then
 				Dim d As Integer = 6 'automatic number computation
 				decimalFormat = NumberPackaging.GetDecimalFormatting(d)
-			Else
-				decimalFormat = formatting
 			End If
-		Else
-			decimalFormat = formatting
 		End If
 
 		If formatter.NeedsTruncation Then
